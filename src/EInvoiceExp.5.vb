@@ -16,9 +16,9 @@ Imports Mellaria.SAF.ScriptProxy
 Partial Public Class EInvoiceExp
     Implements ISAFImportExportNET
 
-    Public Property IsNETPlugin As Boolean
+    Public Property IsNETPlugin As Boolean Implements ISAFImportExportNET.IsNETPlugin
 
-    Public Property Mode As String
+    Public Property Mode As String Implements ISAFImportExportNET.Mode
     Public Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object Implements ISAFImportExportNET.ImportData
         ImportData = Nothing
     End Function

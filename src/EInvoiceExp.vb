@@ -36,7 +36,7 @@ Partial Public Class EInvoiceExp
     Dim mSAFConnect As ISAFConnect
     Private domOB As XmlDocument = Nothing
 
-    Dim domE_Invoice As XmlElement = Nothing, domParties As XmlElement = Nothing, domParty As XmlElement = Nothing
+    Dim domE_Invoice As XmlElement = Nothing, domParties As XmlElement = Nothing
     Dim mSAFObj As ISAFObject
     ''' <summary>
     ''' The invoice total is a Decimal so that summing money amounts adds no binary rounding error.
@@ -93,7 +93,7 @@ Partial Public Class EInvoiceExp
         mProperties = VB6Helper.VB6Helper.CreateParams()
 
         ServFunctions.SAFServFunctions.ParamsValue(mProperties, "NeedLicense") = SAFServerAttributeEnum.attLicensed
-        ServFunctions.SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.safFileMask, "", "")
+        ServFunctions.SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.strFileMask, "", "")
         ServFunctions.SAFServFunctions.ParamsValue(mProperties, "NeedDefaultReportID") = True
 
 

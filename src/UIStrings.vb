@@ -70,6 +70,12 @@ Module UIStrings
         str_ErrRegNo
         str_SDInvoiceMissing
         str_ErrContractNoRegister
+
+        str_ExcelFile
+        str_ImportFiles
+        str_SIPFiles
+        str_EDINetFiles
+        str_EDIIn_Title
         str_Last
 
     End Enum
@@ -152,6 +158,12 @@ Module UIStrings
         Call Map_Str(safStrings.str_SDInvoiceMissing, "Connected one sales invoice missing!", "Puudub üks seotud müügiarve!")
 
         Call Map_Str(safStrings.str_ErrContractNoRegister, "Error on Contract number option!", "Lepingu numbri valik vigane!")
+
+        Call Map_Str(safStrings.str_ExcelFile, "Register file (*%s.xml)|*%s.xml", "Registri fail (*%s.xml)|*%s.xml")
+        Call Map_Str(safStrings.str_ImportFiles, "Cost report file (*%s.xml)|*%s.xml", "Kuluaruande fail (*%s.xml)|*%s.xml")
+        Call Map_Str(safStrings.str_SIPFiles, "E-Invoice file (*%s.xml)|*%s.xml", "E-arvete fail (*%s.xml)|*%s.xml")
+        Call Map_Str(safStrings.str_EDINetFiles, "POS report file (*%s.xml)|*%s.xml", "Kaardimaksete fail (*%s.xml)|*%s.xml")
+        Call Map_Str(safStrings.str_EDIIn_Title, "POS report import", "Kaardimaksete import")
 
     End Sub
 
