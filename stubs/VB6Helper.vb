@@ -22,6 +22,8 @@ Namespace Mellaria.SAF.VB6Helper
                 Case "ddmmyy"
                     Return CDate(Value).ToString("ddMMyy")
                 Case Else
+                    ' A date in a number format is its day number, as in VB6.
+                    If TypeOf Value Is Date Then Value = CDate(Value).ToOADate()
                     Return CDec(Value).ToString(Format)
             End Select
         End Function

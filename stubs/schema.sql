@@ -16,6 +16,7 @@ create table GDocument (
   E_mail nvarchar collate nocase,
   DocGUID nvarchar collate nocase,
   KMDINF nvarchar collate nocase,
+  DocName nvarchar collate nocase,
   ExternalID nvarchar collate nocase,
   DocDate datetime,
   PromptDate datetime,
@@ -39,6 +40,7 @@ create table GDocument (
   IDGRProject integer,
   IDEREmployee integer,
   IDWorker integer,
+  IDOwner integer,
   IDGRCompanyPriceCat integer,
   IDBRAccount integer,
   IDDebtAccount integer,
@@ -89,7 +91,8 @@ create table L_SDConsignmD (
 create view SDConsignmD as select D.*, L.* from GDocument D inner join L_SDConsignmD L on L.IDRef=D.ID;
 
 create table L_VDVoucher (
-  IDRef integer primary key
+  IDRef integer primary key,
+  IsOutgo integer
 );
 
 create view VDVoucher as select D.*, L.* from GDocument D inner join L_VDVoucher L on L.IDRef=D.ID;
@@ -272,7 +275,13 @@ create table VDVoucherRow (
   IDGBRegister2 integer,
   IDGBRegister3 integer,
   IDGBRegister4 integer,
-  IDGBRegister5 integer
+  IDGBRegister5 integer,
+  IDSourceDoc integer,
+  IsOutgo integer,
+  PAmountBase float,
+  ApproxDifferenceBase float,
+  RateDiffLoss float,
+  RateDiffProfit float
 );
 
 create table GDTax (
