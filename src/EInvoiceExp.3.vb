@@ -122,9 +122,9 @@ Partial Public Class EInvoiceExp
 
         If whoName = "Worker" Then
           deliveryPartyClassTable = "EREmployee"
-        ElseIf whoName = "Partner" Or deliveryPartyClassTable = "Owner" Then
+        ElseIf whoName = "Partner" Or whoName = "Owner" Then
           deliveryPartyClassTable = "GRCompany"
-        ElseIf whoName = "PartnerBAcc" Or deliveryPartyClassTable = "OwnerBAcc" Then
+        ElseIf whoName = "PartnerBAcc" Or whoName = "OwnerBAcc" Then
           deliveryPartyClassTable = "GRBankAccount"
         Else
           deliveryPartyClassTable = whoName
@@ -162,9 +162,9 @@ Partial Public Class EInvoiceExp
 
           If whoName = "Worker" Then
             deliveryPartyClassTable = "EREmployee"
-          ElseIf whoName = "Partner" Or deliveryPartyClassTable = "Owner" Then
+          ElseIf whoName = "Partner" Or whoName = "Owner" Then
             deliveryPartyClassTable = "GRCompany"
-          ElseIf whoName = "PartnerBAcc" Or deliveryPartyClassTable = "OwnerBAcc" Then
+          ElseIf whoName = "PartnerBAcc" Or whoName = "OwnerBAcc" Then
             deliveryPartyClassTable = "GRBankAccount"
           Else
             deliveryPartyClassTable = whoName

@@ -1,32 +1,33 @@
 -- Stand-in for the host's database: the tables, columns and views that the plug-ins' SQL and
--- fields name, in SQLite. Text compares without case, amounts are float, dates datetime.
+-- fields name, in SQLite. Text compares without case and defaults to '', amounts are float and
+-- default to 0, dates are datetime.
 
 create table GDocument (
   ID integer primary key autoincrement,
-  RefType nvarchar collate nocase,
-  DocNo nvarchar collate nocase,
-  SourceDocNo nvarchar collate nocase,
-  ReferenceNo nvarchar collate nocase,
-  Explanation nvarchar collate nocase,
-  PartnerName nvarchar collate nocase,
-  CompanyName nvarchar collate nocase,
-  PartnerAddr nvarchar collate nocase,
-  CompanyAddr nvarchar collate nocase,
-  Address nvarchar collate nocase,
-  E_mail nvarchar collate nocase,
-  DocGUID nvarchar collate nocase,
-  KMDINF nvarchar collate nocase,
-  DocName nvarchar collate nocase,
-  ExternalID nvarchar collate nocase,
+  RefType nvarchar collate nocase default '',
+  DocNo nvarchar collate nocase default '',
+  SourceDocNo nvarchar collate nocase default '',
+  ReferenceNo nvarchar collate nocase default '',
+  Explanation nvarchar collate nocase default '',
+  PartnerName nvarchar collate nocase default '',
+  CompanyName nvarchar collate nocase default '',
+  PartnerAddr nvarchar collate nocase default '',
+  CompanyAddr nvarchar collate nocase default '',
+  Address nvarchar collate nocase default '',
+  E_mail nvarchar collate nocase default '',
+  DocGUID nvarchar collate nocase default '',
+  KMDINF nvarchar collate nocase default '',
+  DocName nvarchar collate nocase default '',
+  ExternalID nvarchar collate nocase default '',
   DocDate datetime,
   PromptDate datetime,
   DealDate datetime,
   TS datetime,
-  TotalAmount float,
-  TotalAmountBase float,
-  ApproxDifference float,
-  Amount float,
-  TaxAmount float,
+  TotalAmount float default 0,
+  TotalAmountBase float default 0,
+  ApproxDifference float default 0,
+  Amount float default 0,
+  TaxAmount float default 0,
   IDPartner integer,
   IDGRCompany integer,
   IDPartnerBAcc integer,
@@ -106,18 +107,18 @@ create view VDBank as select D.*, L.* from GDocument D inner join L_VDBank L on 
 create table SDInvoiceRow (
   ID integer primary key autoincrement,
   IDSDInvoice integer,
-  Name nvarchar collate nocase,
-  ArticleType nvarchar collate nocase,
-  SourceDocNo nvarchar collate nocase,
-  Description nvarchar collate nocase,
+  Name nvarchar collate nocase default '',
+  ArticleType nvarchar collate nocase default '',
+  SourceDocNo nvarchar collate nocase default '',
+  Description nvarchar collate nocase default '',
   DocDate datetime,
-  Quantity float,
-  BaseQuantity float,
-  Price float,
-  Amount float,
-  TaxAmount float,
-  Cost float,
-  AmountBase float,
+  Quantity float default 0,
+  BaseQuantity float default 0,
+  Price float default 0,
+  Amount float default 0,
+  TaxAmount float default 0,
+  Cost float default 0,
+  AmountBase float default 0,
   IDDoc integer,
   IDGRArticle integer,
   IDGRTax integer,
@@ -141,18 +142,18 @@ create table SDInvoiceRow (
 create table PDInvoiceRow (
   ID integer primary key autoincrement,
   IDPDInvoice integer,
-  Name nvarchar collate nocase,
-  ArticleType nvarchar collate nocase,
-  SourceDocNo nvarchar collate nocase,
-  Description nvarchar collate nocase,
+  Name nvarchar collate nocase default '',
+  ArticleType nvarchar collate nocase default '',
+  SourceDocNo nvarchar collate nocase default '',
+  Description nvarchar collate nocase default '',
   DocDate datetime,
-  Quantity float,
-  BaseQuantity float,
-  Price float,
-  Amount float,
-  TaxAmount float,
-  Cost float,
-  AmountBase float,
+  Quantity float default 0,
+  BaseQuantity float default 0,
+  Price float default 0,
+  Amount float default 0,
+  TaxAmount float default 0,
+  Cost float default 0,
+  AmountBase float default 0,
   IDDoc integer,
   IDGRArticle integer,
   IDGRTax integer,
@@ -176,18 +177,18 @@ create table PDInvoiceRow (
 create table GDDraftRow (
   ID integer primary key autoincrement,
   IDGDDraft integer,
-  Name nvarchar collate nocase,
-  ArticleType nvarchar collate nocase,
-  SourceDocNo nvarchar collate nocase,
-  Description nvarchar collate nocase,
+  Name nvarchar collate nocase default '',
+  ArticleType nvarchar collate nocase default '',
+  SourceDocNo nvarchar collate nocase default '',
+  Description nvarchar collate nocase default '',
   DocDate datetime,
-  Quantity float,
-  BaseQuantity float,
-  Price float,
-  Amount float,
-  TaxAmount float,
-  Cost float,
-  AmountBase float,
+  Quantity float default 0,
+  BaseQuantity float default 0,
+  Price float default 0,
+  Amount float default 0,
+  TaxAmount float default 0,
+  Cost float default 0,
+  AmountBase float default 0,
   IDDoc integer,
   IDGRArticle integer,
   IDGRTax integer,
@@ -211,18 +212,18 @@ create table GDDraftRow (
 create table DDStoreDRow (
   ID integer primary key autoincrement,
   IDGDocument integer,
-  Name nvarchar collate nocase,
-  ArticleType nvarchar collate nocase,
-  SourceDocNo nvarchar collate nocase,
-  Description nvarchar collate nocase,
+  Name nvarchar collate nocase default '',
+  ArticleType nvarchar collate nocase default '',
+  SourceDocNo nvarchar collate nocase default '',
+  Description nvarchar collate nocase default '',
   DocDate datetime,
-  Quantity float,
-  BaseQuantity float,
-  Price float,
-  Amount float,
-  TaxAmount float,
-  Cost float,
-  AmountBase float,
+  Quantity float default 0,
+  BaseQuantity float default 0,
+  Price float default 0,
+  Amount float default 0,
+  TaxAmount float default 0,
+  Cost float default 0,
+  AmountBase float default 0,
   IDDoc integer,
   IDGRArticle integer,
   IDGRTax integer,
@@ -246,18 +247,18 @@ create table DDStoreDRow (
 create table VDVoucherRow (
   ID integer primary key autoincrement,
   IDVDVoucher integer,
-  Name nvarchar collate nocase,
-  ArticleType nvarchar collate nocase,
-  SourceDocNo nvarchar collate nocase,
-  Description nvarchar collate nocase,
+  Name nvarchar collate nocase default '',
+  ArticleType nvarchar collate nocase default '',
+  SourceDocNo nvarchar collate nocase default '',
+  Description nvarchar collate nocase default '',
   DocDate datetime,
-  Quantity float,
-  BaseQuantity float,
-  Price float,
-  Amount float,
-  TaxAmount float,
-  Cost float,
-  AmountBase float,
+  Quantity float default 0,
+  BaseQuantity float default 0,
+  Price float default 0,
+  Amount float default 0,
+  TaxAmount float default 0,
+  Cost float default 0,
+  AmountBase float default 0,
   IDDoc integer,
   IDGRArticle integer,
   IDGRTax integer,
@@ -278,18 +279,18 @@ create table VDVoucherRow (
   IDGBRegister5 integer,
   IDSourceDoc integer,
   IsOutgo integer,
-  PAmountBase float,
-  ApproxDifferenceBase float,
-  RateDiffLoss float,
-  RateDiffProfit float
+  PAmountBase float default 0,
+  ApproxDifferenceBase float default 0,
+  RateDiffLoss float default 0,
+  RateDiffProfit float default 0
 );
 
 create table GDTax (
   ID integer primary key autoincrement,
   IDGDocument integer,
   IDGRTax integer,
-  Amount float,
-  TaxAmount float
+  Amount float default 0,
+  TaxAmount float default 0
 );
 
 create table GDocRel (
@@ -300,23 +301,23 @@ create table GDocRel (
 
 create table GRCompany (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  RegNo nvarchar collate nocase,
-  TaxOfficeCode nvarchar collate nocase,
-  LocationAddr nvarchar collate nocase,
-  LegalAddr nvarchar collate nocase,
-  LocationCity nvarchar collate nocase,
-  LegalCity nvarchar collate nocase,
-  Phone nvarchar collate nocase,
-  Fax nvarchar collate nocase,
-  E_mail nvarchar collate nocase,
-  InvoiceE_mail nvarchar collate nocase,
-  Country nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
-  ReferenceNoS nvarchar collate nocase,
-  channelID nvarchar collate nocase,
-  record_state nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  RegNo nvarchar collate nocase default '',
+  TaxOfficeCode nvarchar collate nocase default '',
+  LocationAddr nvarchar collate nocase default '',
+  LegalAddr nvarchar collate nocase default '',
+  LocationCity nvarchar collate nocase default '',
+  LegalCity nvarchar collate nocase default '',
+  Phone nvarchar collate nocase default '',
+  Fax nvarchar collate nocase default '',
+  E_mail nvarchar collate nocase default '',
+  InvoiceE_mail nvarchar collate nocase default '',
+  Country nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
+  ReferenceNoS nvarchar collate nocase default '',
+  channelID nvarchar collate nocase default '',
+  record_state nvarchar collate nocase default '',
   EInvoicePresent integer,
   DirectDebit integer,
   DisableEInvoiceDebts integer,
@@ -336,20 +337,20 @@ create table GRCompContPerson (
   IDGRCompany integer,
   IsDefault integer,
   ShowInReport integer,
-  FirstName nvarchar collate nocase,
-  SurName nvarchar collate nocase,
-  IdentityCode nvarchar collate nocase,
-  Phone nvarchar collate nocase,
-  Fax nvarchar collate nocase,
-  E_mail nvarchar collate nocase
+  FirstName nvarchar collate nocase default '',
+  SurName nvarchar collate nocase default '',
+  IdentityCode nvarchar collate nocase default '',
+  Phone nvarchar collate nocase default '',
+  Fax nvarchar collate nocase default '',
+  E_mail nvarchar collate nocase default ''
 );
 
 create table GRBank (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  CorrespAccount nvarchar collate nocase,
-  DXCode nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  CorrespAccount nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default ''
 );
 
 create table GRBankAccount (
@@ -358,39 +359,39 @@ create table GRBankAccount (
   IDGRBank integer,
   IsDefault integer,
   ShowInReport integer,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  BankAccNo nvarchar collate nocase,
-  IBAN nvarchar collate nocase,
-  ReferenceNo nvarchar collate nocase,
-  ContractID nvarchar collate nocase,
-  PayerName nvarchar collate nocase,
-  DXCode nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  BankAccNo nvarchar collate nocase default '',
+  IBAN nvarchar collate nocase default '',
+  ReferenceNo nvarchar collate nocase default '',
+  ContractID nvarchar collate nocase default '',
+  PayerName nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default ''
 );
 
 create table GRCurrency (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default ''
 );
 
 create table GRTax (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  TaxPercent float,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  TaxPercent float default 0,
   E_Invoice integer
 );
 
 create table GRArticle (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  ArticleType nvarchar collate nocase,
-  Description nvarchar collate nocase,
-  record_state nvarchar collate nocase,
-  BarCode nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  ArticleType nvarchar collate nocase default '',
+  Description nvarchar collate nocase default '',
+  record_state nvarchar collate nocase default '',
+  BarCode nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   IDGRUnit integer,
   IDExpenseAccount integer,
   IDRealAccount integer,
@@ -400,160 +401,160 @@ create table GRArticle (
 
 create table GRUnit (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default ''
 );
 
 create table BRAccount (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default ''
 );
 
 create table EREmployee (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  FirstName nvarchar collate nocase,
-  SurName nvarchar collate nocase,
-  DXCode nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  FirstName nvarchar collate nocase default '',
+  SurName nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default ''
 );
 
 create table GRProject (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GRDepartment (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table DRStore (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GARegister1 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GARegister2 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GARegister3 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GARegister4 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GARegister5 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GBRegister1 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GBRegister2 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GBRegister3 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GBRegister4 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GBRegister5 (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table DRIntrCNCode (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GRDocType (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GRDocSeries (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
 create table GRClass (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   TS datetime
 );
 
@@ -561,39 +562,39 @@ create table GRClassRow (
   ID integer primary key autoincrement,
   IDGRClass integer,
   IDGRArticle integer,
-  Code nvarchar collate nocase,
-  BarCode nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  BarCode nvarchar collate nocase default ''
 );
 
 create table GRTermPayment (
   ID integer primary key autoincrement,
-  Code nvarchar collate nocase,
-  Name nvarchar collate nocase
+  Code nvarchar collate nocase default '',
+  Name nvarchar collate nocase default ''
 );
 
 create table GRTermPaymentRow (
   ID integer primary key autoincrement,
   IDGRTermPayment integer,
   PromptTime integer,
-  PenaltyPercent float
+  PenaltyPercent float default 0
 );
 
 create table GRReport (
   ID integer primary key autoincrement,
-  Name nvarchar collate nocase,
-  SAFType nvarchar collate nocase
+  Name nvarchar collate nocase default '',
+  SAFType nvarchar collate nocase default ''
 );
 
 create table GRCompReport (
   ID integer primary key autoincrement,
   IDGRCompany integer,
   IDGRReport integer,
-  DocName nvarchar collate nocase
+  DocName nvarchar collate nocase default ''
 );
 
 create table VPIBalance (
   ID integer primary key autoincrement,
-  SDInvoiceIDs nvarchar collate nocase
+  SDInvoiceIDs nvarchar collate nocase default ''
 );
 
 create table VPIBalanceRow (
@@ -602,8 +603,8 @@ create table VPIBalanceRow (
   IDGRCompany integer,
   IDSDInvoice integer,
   IDGDocument integer,
-  DueBase float,
-  Amount float
+  DueBase float default 0,
+  Amount float default 0
 );
 
 create table VPIBalanceDoc (
@@ -613,28 +614,28 @@ create table VPIBalanceDoc (
   IDGDocument integer,
   IDSourceDoc integer,
   SYS_FLAGS integer,
-  AmountBase float,
-  VAmountBase float
+  AmountBase float default 0,
+  VAmountBase float default 0
 );
 
 create table SAFUserOption (
   ID integer primary key autoincrement,
   IDSAFUser integer,
-  Category nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  OptValue nvarchar collate nocase
+  Category nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  OptValue nvarchar collate nocase default ''
 );
 
 create table SAFOption (
   ID integer primary key autoincrement,
-  Category nvarchar collate nocase,
-  Name nvarchar collate nocase,
-  OptValue nvarchar collate nocase
+  Category nvarchar collate nocase default '',
+  Name nvarchar collate nocase default '',
+  OptValue nvarchar collate nocase default ''
 );
 
 create table SAFUser (
   ID integer primary key autoincrement,
-  Name nvarchar collate nocase,
+  Name nvarchar collate nocase default '',
   IDEREmployee integer
 );
 
@@ -644,15 +645,15 @@ create table SAFLog (
   Action integer,
   RecID integer,
   IDSAFUser integer,
-  Description nvarchar collate nocase,
-  SAFType nvarchar collate nocase
+  Description nvarchar collate nocase default '',
+  SAFType nvarchar collate nocase default ''
 );
 
 create table SAFFile (
   ID integer primary key autoincrement,
-  FileName nvarchar collate nocase,
-  FileSource nvarchar collate nocase,
-  DXCode nvarchar collate nocase,
+  FileName nvarchar collate nocase default '',
+  FileSource nvarchar collate nocase default '',
+  DXCode nvarchar collate nocase default '',
   FileData blob,
   TS datetime
 );

@@ -46,7 +46,7 @@ Public Class TestHost
     End Function
 
     Public Function Scalar(SQL As String) As Object
-        Return Connect.InitObject(SQL)(0)
+        Return Connect.Command(SQL).ExecuteScalar()
     End Function
 
     Public Function Notify(ID As Integer, What As enuSAFNotifies, Text As String, Value As Object) As Boolean Implements ISAFCallback.Notify
