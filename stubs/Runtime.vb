@@ -7,7 +7,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 
 Namespace Mellaria.SAF.SAFTypeLibNET
 
-    Public Class SAFConnect
+    Partial Public Class SAFConnect
         Implements ISAFConnect, ISAFServer
 
         Public ReadOnly Db As SqliteConnection
@@ -74,10 +74,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Sub WriteLog(Action As LogActionEnum, SAFType As String, ID As Integer, Text As String, DocNo As String, DocDate As Integer) Implements ISAFConnect.WriteLog
             Run("insert into SAFLog (TS, Action, Description, SAFType, RecID, IDSAFUser) values (@p0, @p1, @p2, @p3, @p4, @p5)", Now, CInt(Action), Text, SAFType, ID, mUserID)
         End Sub
-
-        Public Function Execute(Name As String, Params As ISAFParams) As Object Implements ISAFConnect.Execute
-            Return Nothing
-        End Function
 
         Public Function ExecuteSQL(SQL As String, Optional Mode As SQLExecuteEnum = SQLExecuteEnum.SQLExecuteDefault) As Object Implements ISAFConnect.ExecuteSQL
             Return Run(ToSQLite(SQL))
