@@ -214,8 +214,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ''' <summary>AfterUpdate sets TotalAmount to the rows' Amount plus TaxAmount plus ApproxDifference; the rest do nothing.</summary>
         Public Function Execute(Name As String, Params As ISAFParams, Flags As Integer) As Object Implements ISAFObject.Execute
             If Name = "AfterUpdate" AndAlso Not EOF Then
-                Dim rowTable As String = If(mType = "GDDPurchase", "GDDraftRow", mType & "Row")
-                mConnect.Run("update GDocument set TotalAmount=ifnull(ApproxDifference,0)+(select ifnull(sum(ifnull(Amount,0)+ifnull(TaxAmount,0)),0) from " & rowTable & " where IDDoc=@p0) where ID=@p0", Field("ID"))
+                Dim rows As String = If(mType = "GDDPurchase", "GDDraftRow where IDGDDraft", mType & "Row where ID" & mType)
+                mConnect.Run("update GDocument set TotalAmount=ifnull(ApproxDifference,0)+(select ifnull(sum(ifnull(Amount,0)+ifnull(TaxAmount,0)),0) from " & rows & "=@p0) where ID=@p0", Field("ID"))
                 mFilter = "ID=" & CStr(Field("ID"))
                 Load()
             End If

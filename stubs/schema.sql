@@ -18,11 +18,13 @@ create table GDocument (
   DocGUID nvarchar collate nocase default '',
   KMDINF nvarchar collate nocase default '',
   DocName nvarchar collate nocase default '',
+  FileSource nvarchar collate nocase default '',
   ExternalID nvarchar collate nocase default '',
   DocDate datetime,
   PromptDate datetime,
   DealDate datetime,
   TS datetime,
+  ImportedTS datetime,
   TotalAmount float default 0,
   TotalAmountBase float default 0,
   ApproxDifference float default 0,
@@ -42,6 +44,7 @@ create table GDocument (
   IDEREmployee integer,
   IDWorker integer,
   IDOwner integer,
+  IDSAFFile integer,
   IDGRCompanyPriceCat integer,
   IDBRAccount integer,
   IDDebtAccount integer,
@@ -136,7 +139,9 @@ create table SDInvoiceRow (
   IDGBRegister2 integer,
   IDGBRegister3 integer,
   IDGBRegister4 integer,
-  IDGBRegister5 integer
+  IDGBRegister5 integer,
+  Explanation nvarchar collate nocase default '',
+  IDGRCompany integer
 );
 
 create table PDInvoiceRow (
@@ -171,7 +176,9 @@ create table PDInvoiceRow (
   IDGBRegister2 integer,
   IDGBRegister3 integer,
   IDGBRegister4 integer,
-  IDGBRegister5 integer
+  IDGBRegister5 integer,
+  Explanation nvarchar collate nocase default '',
+  IDGRCompany integer
 );
 
 create table GDDraftRow (
@@ -206,7 +213,9 @@ create table GDDraftRow (
   IDGBRegister2 integer,
   IDGBRegister3 integer,
   IDGBRegister4 integer,
-  IDGBRegister5 integer
+  IDGBRegister5 integer,
+  Explanation nvarchar collate nocase default '',
+  IDGRCompany integer
 );
 
 create table DDStoreDRow (
@@ -241,7 +250,9 @@ create table DDStoreDRow (
   IDGBRegister2 integer,
   IDGBRegister3 integer,
   IDGBRegister4 integer,
-  IDGBRegister5 integer
+  IDGBRegister5 integer,
+  Explanation nvarchar collate nocase default '',
+  IDGRCompany integer
 );
 
 create table VDVoucherRow (
@@ -282,7 +293,9 @@ create table VDVoucherRow (
   PAmountBase float default 0,
   ApproxDifferenceBase float default 0,
   RateDiffLoss float default 0,
-  RateDiffProfit float default 0
+  RateDiffProfit float default 0,
+  Explanation nvarchar collate nocase default '',
+  IDGRCompany integer
 );
 
 create table GDTax (
@@ -329,7 +342,11 @@ create table GRCompany (
   IDDebtAccount integer,
   IDPurchaseAccount integer,
   IDGRCurrency integer,
-  TS datetime
+  TS datetime,
+  IDSAdvanceAccount integer,
+  IDPAdvanceAccount integer,
+  IDGRCompanyPriceCat integer,
+  IDGRTax integer
 );
 
 create table GRCompContPerson (
@@ -655,7 +672,9 @@ create table SAFFile (
   FileSource nvarchar collate nocase default '',
   DXCode nvarchar collate nocase default '',
   FileData blob,
-  TS datetime
+  TS datetime,
+  Name nvarchar collate nocase default '',
+  Description nvarchar collate nocase default ''
 );
 
 insert into SAFUser (ID, Name) values (1, 'admin');
