@@ -50,7 +50,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Dim cmd As New SqliteCommand(SQL, Db)
             For i As Integer = 0 To Values.Length - 1
                 Dim value As Object = Values(i)
-                If TypeOf value Is Date Then value = CDate(value).ToString("yyyy-MM-dd HH:mm:ss")
+                If TypeOf value Is Date Then value = CDate(value).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                 cmd.Parameters.AddWithValue("@p" & i, If(value, DBNull.Value))
             Next
             Return cmd
@@ -87,7 +87,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         ''' <summary>A Name with a blank in it is SQL; else it is a type, read with the filter and order.</summary>
         Public Function InitObject(Name As String, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SAFDynaRecordSet) As ISAFObject Implements ISAFServer.InitObject
-            If Trim(Name).Contains(" ") OrElse Name.Contains(vbLf) OrElse Name.Contains(vbTab) Then
+            If Trim(Name).Contains(" ") Then
                 Return New SAFObject(Me, "", Command(ToSQLite(Name)))
             End If
             Return New SAFObject(Me, Name, Filter:=Filter, Order:=Order)
@@ -127,7 +127,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             text = Regex.Replace(text, "\+(\s*" & ChrW(1) & ")", "||$1")
             text = Regex.Replace(text, "(" & ChrW(2) & "\s*)\+", "$1||")
             text = ReplaceCalls(text, "left", Function(args) "substr(" & args(0) & ",1," & args(1) & ")")
-            text = ReplaceCalls(text, "convert", Function(args) If(args.Count = 3 AndAlso Trim(args(2)) = "120", args(1), "cast(" & args(1) & " as " & args(0) & ")"))
+            text = ReplaceCalls(text, "convert", Function(args) args(1))
             text = UpdateFrom(text)
             Return Regex.Replace(text, ChrW(1) & "(\d+)" & ChrW(2), Function(m) literals(CInt(m.Groups(1).Value)))
         End Function

@@ -64,8 +64,8 @@ Namespace Mellaria.SAF.ServFunctions
         End Function
 
         ''' <summary>A date literal equal to what the stand-in stores for that date.</summary>
-        Public Function SQLDate(Value As Date, Optional WithTime As Boolean = False, Optional Unused As Boolean = False) As String
-            Return "'" & Value.ToString(If(WithTime, "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd 00:00:00"), Globalization.CultureInfo.InvariantCulture) & "'"
+        Public Function SQLDate(Value As Date, Optional Flag1 As Boolean = False, Optional Flag2 As Boolean = False) As String
+            Return "'" & Value.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
         End Function
 
         Public Function SQLDouble(Value As Double) As String
