@@ -150,21 +150,18 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Sub Update() Implements ISAFObject.Update
             If mChanged Is Nothing Then Return
             Dim id As Object = Nothing
+            Dim linkTable As String = "L_" & mType
+            Dim isDocument As Boolean = mConnect.TableExists(linkTable)
             Try
-                Dim linkTable As String = "L_" & mType
-                Dim isDocument As Boolean = mConnect.TableExists(linkTable)
                 Dim mainTable As String = If(isDocument, "GDocument", mType)
                 If mAdding Then
+                    If isDocument Then mChanged("RefType") = mType
+                    Write(mainTable, Nothing)
+                    id = New SAFObject(mConnect, "", mConnect.Command("select last_insert_rowid() as ID")).Field("ID")
                     If isDocument Then
-                        mChanged("RefType") = mType
-                        Write(mainTable, Nothing)
-                        id = New SAFObject(mConnect, "", mConnect.Command("select last_insert_rowid() as ID")).Field("ID")
                         If Trim(CStr(If(Field("DocNo"), ""))) = "" Then mConnect.Run("update GDocument set DocNo=@p0 where ID=@p0", id)
                         mChanged("IDRef") = id
                         Write(linkTable, Nothing)
-                    Else
-                        Write(mainTable, Nothing)
-                        id = New SAFObject(mConnect, "", mConnect.Command("select last_insert_rowid() as ID")).Field("ID")
                     End If
                 Else
                     id = mRows(mPos)(IndexOf("ID"))
@@ -177,7 +174,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Catch ex As SqliteException
                 mValid = False
                 mAttributes(ISAFObjectAttributeEnum.safAttribValidationError) = ex.Message
-                If id IsNot Nothing AndAlso mAdding Then mConnect.Run("delete from GDocument where ID=@p0", id)
+                If id IsNot Nothing AndAlso mAdding AndAlso isDocument Then mConnect.Run("delete from GDocument where ID=@p0", id)
             End Try
         End Sub
 
