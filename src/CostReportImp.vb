@@ -159,6 +159,7 @@ Public Class CostReportImp
 
 
         'validate xml to get errors
+        ErrMes = UIStrings.SStr(UIStrings.safStrings.str_ErrXML) + "!"
 
         Dim xmlrs As XmlReaderSettings = New XmlReaderSettings()
         Dim xmlr As XmlReader = XmlReader.Create(FileName, xmlrs)
@@ -804,6 +805,7 @@ Public Class CostReportImp
             partyNode = domInvoiceNode.SelectSingleNode("InvoiceParties/SellerParty")
             If Not partyNode Is Nothing Then
                 lPartID = 0
+                sPartCode = ""
                 If Not partyNode.SelectSingleNode("RegNumber") Is Nothing Then
                     sPartCode = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
                 End If
@@ -925,6 +927,8 @@ Public Class CostReportImp
                 sArticleDimensionName = ""
 
                 dValue = 0
+                dSAmount = 0
+                sTaxCode = ""
 
                 dVAT = 0
                 dVATAmount = 0
@@ -1027,13 +1031,13 @@ Public Class CostReportImp
                 partyNode = Nothing
 
                 Dim iRow As ISAFObject
-                iRow = mSAFConnect.Parent.InitObject(mRefType & "Row", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.eCreate)
+                iRow = mSAFConnect.Parent.InitObject(If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.eCreate)
 
                 rSAObj = iRow
 
                 lBRAccountID = 0
                 rSAObj.AddNew()
-                rSAObj.Field("ID" & mRefType) = lInvoiceID
+                rSAObj.Field("ID" & If(mRefType = "GDDPurchase", "GDDraft", mRefType)) = lInvoiceID
                 rSAObj.Field("IDGRArticle") = lArticleID
                 rSAObj.Field("IDGRUnit") = lCompUnitID
                 rSAObj.Field("Name") = sArticleDimensionName
@@ -1138,7 +1142,7 @@ Public Class CostReportImp
 
         If iCt <> 0 And dAllowance <> 0 Then
             'kui hüvitamise arve ja meie poolt on seatud vaikimisi andmed, siis luuakse hüvitamise arve rida
-            sSQL = "insert into " & mRefType & "Row (ID" & mRefType & ", IDDoc, IDGRArticle, Name, ArticleType, SourceDocNo, DocDate" & vbCrLf _
+            sSQL = "insert into " & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row (ID" & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & ", IDDoc, IDGRArticle, Name, ArticleType, SourceDocNo, DocDate" & vbCrLf _
                 & vbTab & ", Quantity, BaseQuantity, Amount" & vbCrLf _
                 & vbTab & ", IDGRUnit, IDGRCompany, IDGRProject, IDGRDepartment, IDGRTax, IDBRAccount)" & vbCrLf _
                 & "select D.ID, D.ID, A.ID, A.Name, A.ArticleType, N'" & Replace(sDocNo, "'", "''") & "', " & ServFunctions.SAFServFunctions.SQLDate(dtDocDate, False, False) & vbCrLf _
@@ -1168,7 +1172,7 @@ Public Class CostReportImp
         sSQL = "update R" & vbCrLf _
             & "set SourceDocNo=D.SourceDocNo" & vbCrLf _
             & "from GDocument D with (nolock)" & vbCrLf _
-            & vbTab & "inner join " & mRefType & "Row R on D.ID=R.IDDoc" & vbCrLf _
+            & vbTab & "inner join " & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row R on D.ID=R.IDDoc" & vbCrLf _
             & "where D.ID=" & lInvoiceID & " and R.SourceDocNO=N''"
         mSAFConnect.ExecuteSQL(sSQL, SAFTypeLibNET.SQLExecuteEnum.eSQLExecuteDefault)
 
