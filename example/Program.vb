@@ -45,6 +45,7 @@ Module Program
 
         Dim isImport As Boolean = host.PluginTypes().First(Function(info) info.ClassName.EndsWith("." & plugin.GetType().Name)).PluginType = SAFPluginTypeEnum.SAFPluginImportData
         If isImport Then
+            If Not pairs.ContainsKey("SAFType") Then SAFServFunctions.ParamsValue(plugin.Properties, "SAFType") = args(2)
             plugin.ImportData(connect, args(3))
         Else
             Dim selection As Object = Nothing

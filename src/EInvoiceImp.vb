@@ -234,6 +234,7 @@ Public Class EInvoiceImp
         ' reports the stage that failed.
         ErrorDescription = UIStrings.SStr(UIStrings.safStrings.str_ErrXML) & "!"
         xmlSettings.Schemas.Add("", My.Application.Info.DirectoryPath & "\e-invoice_ver1.2.xsd")
+        xmlSettings.ValidationType = System.Xml.ValidationType.Schema
         AddHandler xmlSettings.ValidationEventHandler, AddressOf ValidationEventHandler
         xmlReader = System.Xml.XmlReader.Create(FileName, xmlSettings)
         xmlValidationErrors = ""
@@ -824,11 +825,10 @@ Done:
                     oSql = Nothing
                     GoTo ErrorHandler
                 End If
-            Else
-                ImportInvoice = ALError & UIStrings.SStr(UIStrings.safStrings.str_ErrSameDocNo)
-                oSql = Nothing
-                GoTo ErrorHandler
             End If
+            ImportInvoice = ALError & UIStrings.SStr(UIStrings.safStrings.str_ErrSameDocNo)
+            oSql = Nothing
+            GoTo ErrorHandler
         End If
         oSql = Nothing
         mySafRegName = ""

@@ -208,11 +208,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             mPos = 0
         End Sub
 
-        ''' <summary>AfterUpdate sets TotalAmount to the rows' Amount plus TaxAmount plus ApproxDifference; the rest do nothing.</summary>
+        ''' <summary>AfterUpdate sets Amount and TaxAmount to the rows' sums and TotalAmount to both plus ApproxDifference; the rest do nothing.</summary>
         Public Function Execute(Name As String, Params As ISAFParams, Flags As Integer) As Object Implements ISAFObject.Execute
             If Name = "AfterUpdate" AndAlso Not EOF Then
                 Dim rows As String = If(mType = "GDDPurchase", "GDDraftRow where IDGDDraft", mType & "Row where ID" & mType)
-                mConnect.Run("update GDocument set TotalAmount=ifnull(ApproxDifference,0)+(select ifnull(sum(ifnull(Amount,0)+ifnull(TaxAmount,0)),0) from " & rows & "=@p0) where ID=@p0", Field("ID"))
+                mConnect.Run("update GDocument set Amount=(select ifnull(sum(Amount),0) from " & rows & "=@p0), TaxAmount=(select ifnull(sum(TaxAmount),0) from " & rows & "=@p0) where ID=@p0", Field("ID"))
+                mConnect.Run("update GDocument set TotalAmount=ifnull(ApproxDifference,0)+Amount+TaxAmount where ID=@p0", Field("ID"))
                 mFilter = "ID=" & CStr(Field("ID"))
                 Load()
             End If

@@ -51,6 +51,7 @@ Public Class EInvoiceImpTests
             Assert.Equal("S-100", invoices("SourceDocNo"))
             Assert.Equal(3L, invoices("IDPartner"))
             Assert.Equal(154.7, invoices("TotalAmount"), 6)
+            Assert.Equal({130.0, 24.7}, {Math.Round(invoices("Amount"), 6), Math.Round(invoices("TaxAmount"), 6)})
             Assert.Equal("77", invoices("ReferenceNo"))
             Assert.Equal("EE382200221020145685", host.Scalar("select BankAccNo from GRBankAccount where ID=" & invoices("IDPartnerBAcc") & " and IDGRCompany=3"))
             Dim rows = host.Connect.InitObject("select IDGRArticle, Amount, TaxAmount, T.TaxPercent from PDInvoiceRow R join GRTax T on T.ID=R.IDGRTax where IDPDInvoice=1 order by R.ID")
@@ -80,16 +81,25 @@ Public Class EInvoiceImpTests
     End Sub
 
     <Fact>
-    Public Sub DuplicateAndUnknownCurrencyAreRefusedPerInvoiceIntoTheErrFile()
+    Public Sub DuplicatesWhateverTheirContentCodeAndUnknownCurrencyAreRefusedPerInvoiceIntoTheErrFile()
         Using host = EInvoiceImpTests.Host()
             Import(host, host.Plugin("EInvoiceImp", "SAFType=PDInvoice"), Invoice("1", "S-100", Supplier()))
             Dim plugin = host.Plugin("EInvoiceImp", "SAFType=PDInvoice")
             plugin.Callback = Nothing
-            Import(host, plugin, Invoice("1", "S-100", Supplier()), Invoice("2", "S-102", Supplier(), Currency:="XXX"))
+            Import(host, plugin, Invoice("1", "S-100", Supplier()), Invoice("1", "S-100", Supplier()).Replace("<InvoiceNumber>", "<InvoiceContentCode>ARVE</InvoiceContentCode><InvoiceNumber>"), Invoice("2", "S-102", Supplier(), Currency:="XXX"))
             Dim log = File.ReadAllText(Path.Combine(host.Folder, "in.err"))
-            Assert.Contains("S-100", log.Split({vbLf}, StringSplitOptions.None).Single(Function(l) l.Contains("There is already same document!")))
+            Assert.Equal(2, log.Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.Contains("S-100") AndAlso l.Contains("There is already same document!")).Count())
             Assert.Contains("S-102", log.Split({vbLf}, StringSplitOptions.None).Single(Function(l) l.Contains("Document currency is missing!")))
             Assert.Equal(1L, host.Scalar("select count(*) from GDocument"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileThatBreaksTheSchemaIsRefusedWhole()
+        Using host = EInvoiceImpTests.Host()
+            Dim plugin = Import(host, host.Plugin("EInvoiceImp", "SAFType=PDInvoice", "KI=1"), Invoice("1", "S-100", Supplier()), Invoice("2", "S-101", Supplier(), Extra:="<Unknown/>"))
+            Assert.Contains("Invalid XML structure!", host.Value(plugin, "Messages"))
+            Assert.Equal(0L, host.Scalar("select count(*) from GDocument"))
         End Using
     End Sub
 
