@@ -420,7 +420,7 @@ errHandler:
                         mErrText = Trim(.Field("code")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrRegNo)
                         GoTo errHandler
                     ElseIf Len(Trim(.Field("RegNo"))) > 15 Then
-                        mErrText = Trim(.Field("Code")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenCompanyVAT)
+                        mErrText = Trim(.Field("Code")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenCompanyRefNo)
                         GoTo errHandler
                     End If
                     AddDOMElement(regNode, "CoRegNum", Trim(.Field("RegNo")), mTabPosition + 1)

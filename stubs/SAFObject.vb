@@ -208,7 +208,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             mPos = 0
         End Sub
 
-        ''' <summary>AfterUpdate sets Amount and TaxAmount to the rows' sums and TotalAmount to both plus ApproxDifference; the rest do nothing.</summary>
+        ''' <summary>AfterUpdate sets Amount and TaxAmount to the rows' sums and TotalAmount to both plus ApproxDifference;
+        ''' MakeReport of a VPIBalance record fills its balance: a VPIBalanceDoc for each other open sales invoice of the
+        ''' partner of the invoice in SDInvoiceIDs, with its amount and what incoming vouchers paid on it, and a VPIBalanceRow
+        ''' for that invoice when there is one; the rest do nothing.</summary>
         Public Function Execute(Name As String, Params As ISAFParams, Flags As Integer) As Object Implements ISAFObject.Execute
             If Name = "AfterUpdate" AndAlso Not EOF Then
                 Dim rows As String = If(mType = "GDDPurchase", "GDDraftRow where IDGDDraft", mType & "Row where ID" & mType)
@@ -216,6 +219,11 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 mConnect.Run("update GDocument set TotalAmount=ifnull(ApproxDifference,0)+Amount+TaxAmount where ID=@p0", Field("ID"))
                 mFilter = "ID=" & CStr(Field("ID"))
                 Load()
+            ElseIf Name = "MakeReport" AndAlso mType = "VPIBalance" AndAlso Not EOF Then
+                mConnect.Run("insert into VPIBalanceDoc (IDVPIBalance, IDSDInvoice, IDGDocument, SYS_FLAGS, DocName, DocState, AmountBase, VAmountBase) select * from " &
+                             "(select @p0, I.ID, D.ID, 0, 'SDInvoice', '', D.TotalAmountBase as A, (select ifnull(sum(R.AmountBase),0) from VDVoucherRow R join L_VDVoucher L on L.IDRef=R.IDVDVoucher where L.IsOutgo=0 and R.IDSourceDoc=D.ID) as VA " &
+                             "from GDocument I join GDocument D on D.IDPartner=I.IDPartner and D.RefType='SDInvoice' and D.ID<>I.ID where I.ID=@p1) where A<>VA", Field("ID"), Field("SDInvoiceIDs"))
+                mConnect.Run("insert into VPIBalanceRow (IDVPIBalance, IDGRCompany, IDSDInvoice, IDGDocument) select @p0, IDPartner, ID, ID from GDocument where ID=@p1 and exists(select * from VPIBalanceDoc where IDVPIBalance=@p0)", Field("ID"), Field("SDInvoiceIDs"))
             End If
             Return Nothing
         End Function

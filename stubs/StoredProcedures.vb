@@ -1,7 +1,8 @@
 ' Stand-in for the host database's stored procedure ExportEInvoiceXML (called through
 ' ISAFConnect.Execute("ExecuteSP")): SQLite has no procedures, so this answers it plainly from
 ' the data. In: SPParams 2, "IDs:1,2; BankAccountID:3; ...". Out: 3 an E_Invoice document with an
-' Invoice per sales invoice found (with an empty AttachmentFile block), 4 an error text when none
+' Invoice per sales invoice found, or for a consignment the sales invoice linked to it (with an
+' empty AttachmentFile block), 4 an error text when none
 ' was found, 5 a file ID, 6 the IDs found, 7 the others.
 Imports System.Xml
 Imports Mellaria.SAF.SAFParamsTypeLib
@@ -23,7 +24,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             header.AppendChild(doc.CreateElement("Date")).InnerText = Today.ToString("yyyy-MM-dd")
             header.AppendChild(doc.CreateElement("FileId")).InnerText = fileId
             For Each id In ids.Split(","c)
-                Dim invoice As New SAFObject(Me, "", Command("select ID, SourceDocNo, TotalAmount from SDInvoice where ID=@p0", id))
+                Dim invoice As New SAFObject(Me, "", Command("select ID, SourceDocNo, TotalAmount from SDInvoice where ID=@p0 or ID=(select IDSDInvoice from L_SDConsignmD where IDRef=@p0)", id))
                 If invoice.EOF Then
                     others.Add(id)
                     Continue For
@@ -31,7 +32,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 found.Add(id)
                 total += CDbl(invoice("TotalAmount"))
                 Dim element As XmlElement = root.AppendChild(doc.CreateElement("Invoice"))
-                element.SetAttribute("invoiceId", id)
+                element.SetAttribute("invoiceId", CStr(invoice("ID")))
                 element.AppendChild(doc.CreateElement("InvoiceInformation")).AppendChild(doc.CreateElement("InvoiceNumber")).InnerText = CStr(invoice("SourceDocNo"))
                 Dim attachment As XmlElement = element.AppendChild(doc.CreateElement("AttachmentFile"))
                 For Each part In {"FileName", "FileBase64", "FileSize"}

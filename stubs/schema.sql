@@ -631,6 +631,8 @@ create table VPIBalanceDoc (
   IDGDocument integer,
   IDSourceDoc integer,
   SYS_FLAGS integer,
+  DocName nvarchar collate nocase default '',
+  DocState nvarchar collate nocase default '',
   AmountBase float default 0,
   VAmountBase float default 0
 );

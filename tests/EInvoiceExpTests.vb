@@ -108,6 +108,17 @@ Public Class EInvoiceExpTests
     End Sub
 
     <Fact>
+    Public Sub ContractBalanceIsThePartnersUnpaidOtherInvoices()
+        Using host = EInvoiceExpTests.Host("insert into GRDocSeries (Code) values ('A')", "update GDocument set IDGRDocSeries=1", "update GRCompany set RegNo='33333333' where ID=3",
+                                           "insert into GDocument (RefType, DocDate) values ('VDVoucher', '2026-12-05')", "insert into L_VDVoucher (IDRef, IsOutgo) values (5, 0)",
+                                           "insert into VDVoucherRow (IDVDVoucher, IDSourceDoc, AmountBase) values (5, 1, 100)")
+            Dim sums = Invoices(host.Export(host.Plugin("EInvoiceExp", "EKKTContractBalance=1"), "SDInvoice", {2, 3})).Select(Function(e) e.Element("InvoiceSumGroup")).ToList()
+            Assert.Equal("20.70", sums(0).Element("Balance").Element("BalanceEnd").Value)
+            Assert.Null(sums(1).Element("Balance"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DeliveryPartyOfTheOwnerReadsTheOwnerCompany()
         Using host = EInvoiceExpTests.Host("insert into SAFUserOption (Category, Name, OptValue) values ('E_Invoice', 'DeliveryParty', 'Owner.LocationAddr')")
             Dim delivery = Invoices(host.Export(host.Plugin("EInvoiceExp"), "SDInvoice", {1}))(0).Element("InvoiceParties").Element("DeliveryParty")

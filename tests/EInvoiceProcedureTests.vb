@@ -19,6 +19,21 @@ Public Class EInvoiceProcedureTests
     End Sub
 
     <Fact>
+    Public Sub ProcedureExportsTheSalesInvoiceLinkedToAConsignment()
+        Using host = EInvoiceExpTests.Host("delete from SAFOption where Category='StoredProcs'",
+                                            "insert into SAFUserOption (Category, Name, OptValue) values ('E_Invoice', 'AddPdf', '1'), ('E_Invoice', 'EAKReport', '1')",
+                                            "insert into GRReport (Name, SAFType) values ('Consignment', 'SDConsignmD')",
+                                            "insert into GDocument (ID, RefType, SourceDocNo, DocDate, IDGRCompany) values (10, 'SDConsignmD', 'CON-10', '2026-12-01', 2)",
+                                            "insert into L_SDConsignmD (IDRef, IDSDInvoice) values (10, 1)")
+            Dim plugin = host.Plugin("EInvoiceExp")
+            Dim invoice = XDocument.Parse(host.Export(plugin, "SDConsignmD", {10})).Root.Elements("Invoice").Single()
+            Assert.Equal({"1", "INV-1"}, {invoice.Attribute("invoiceId").Value, invoice.Element("InvoiceInformation").Element("InvoiceNumber").Value})
+            Assert.StartsWith("%PDF", Text.Encoding.ASCII.GetString(Convert.FromBase64String(invoice.Element("AttachmentFile").Element("FileBase64").Value)))
+            Assert.Equal({"10"}, host.Value(plugin, "FileIDs"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProcedureBatchesFollowFileDocCountIntoNumberedFiles()
         Using host = EInvoiceExpTests.Host("delete from SAFOption where Category='StoredProcs'",
                                             "insert into SAFUserOption (Category, Name, OptValue) values ('E_Invoice', 'FileDocCount', '2')")

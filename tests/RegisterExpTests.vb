@@ -72,7 +72,7 @@ Public Class RegisterExpTests
     End Sub
 
     <Fact>
-    Public Sub NationalLayoutRefusesLongCodesAndCompaniesWithoutRegistrationNumber()
+    Public Sub NationalLayoutRefusesLongCodesAndCompaniesWithoutOrWithALongRegistrationNumber()
         Using host = New TestHost("insert into BRAccount (Code, Name) values ('12345678901', 'Long account')",
                                   "insert into GRProject (Code, Name) values ('123456789012345678901', 'Long code')",
                                   "insert into GRCompany (Code, Name) values ('NOREG', 'No reg')")
@@ -83,6 +83,9 @@ Public Class RegisterExpTests
             Dim eak = host.Plugin("RegisterExp", "EAK=1")
             Assert.Null(host.Export(eak, "GRCompany"))
             Assert.StartsWith("NOREG - Registration no is empty!", host.Value(eak, "EAKError"))
+            host.Connect.Run("update GRCompany set RegNo='1234567890123456'")
+            Assert.Null(host.Export(host.Plugin("RegisterExp"), "GRCompany"))
+            Assert.Contains(host.Messages, Function(m) m.StartsWith("NOREG - Company's registration no exceeded 15 symbols!"))
         End Using
     End Sub
 
