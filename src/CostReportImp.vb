@@ -314,6 +314,7 @@ Public Class CostReportImp
         Dim lCompUnitID As Integer
 
         Dim sDocNo, sInvoiceType, sDimCode, sDimName, sTaxCode, sP As String
+        Dim sRowType As String = If(mRefType = "GDDPurchase", "GDDraft", mRefType)
         Dim dValue, dSAmount, dVATAmount, dTotalSum, dAllowance As Decimal, dVAT As Double
 
         Dim lArticleID, lBRAccountID As Integer
@@ -1031,13 +1032,13 @@ Public Class CostReportImp
                 partyNode = Nothing
 
                 Dim iRow As ISAFObject
-                iRow = mSAFConnect.Parent.InitObject(If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.eCreate)
+                iRow = mSAFConnect.Parent.InitObject(sRowType & "Row", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.eCreate)
 
                 rSAObj = iRow
 
                 lBRAccountID = 0
                 rSAObj.AddNew()
-                rSAObj.Field("ID" & If(mRefType = "GDDPurchase", "GDDraft", mRefType)) = lInvoiceID
+                rSAObj.Field("ID" & sRowType) = lInvoiceID
                 rSAObj.Field("IDGRArticle") = lArticleID
                 rSAObj.Field("IDGRUnit") = lCompUnitID
                 rSAObj.Field("Name") = sArticleDimensionName
@@ -1142,7 +1143,7 @@ Public Class CostReportImp
 
         If iCt <> 0 And dAllowance <> 0 Then
             'kui hüvitamise arve ja meie poolt on seatud vaikimisi andmed, siis luuakse hüvitamise arve rida
-            sSQL = "insert into " & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row (ID" & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & ", IDDoc, IDGRArticle, Name, ArticleType, SourceDocNo, DocDate" & vbCrLf _
+            sSQL = "insert into " & sRowType & "Row (ID" & sRowType & ", IDDoc, IDGRArticle, Name, ArticleType, SourceDocNo, DocDate" & vbCrLf _
                 & vbTab & ", Quantity, BaseQuantity, Amount" & vbCrLf _
                 & vbTab & ", IDGRUnit, IDGRCompany, IDGRProject, IDGRDepartment, IDGRTax, IDBRAccount)" & vbCrLf _
                 & "select D.ID, D.ID, A.ID, A.Name, A.ArticleType, N'" & Replace(sDocNo, "'", "''") & "', " & ServFunctions.SAFServFunctions.SQLDate(dtDocDate, False, False) & vbCrLf _
@@ -1172,7 +1173,7 @@ Public Class CostReportImp
         sSQL = "update R" & vbCrLf _
             & "set SourceDocNo=D.SourceDocNo" & vbCrLf _
             & "from GDocument D with (nolock)" & vbCrLf _
-            & vbTab & "inner join " & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row R on D.ID=R.IDDoc" & vbCrLf _
+            & vbTab & "inner join " & sRowType & "Row R on D.ID=R.IDDoc" & vbCrLf _
             & "where D.ID=" & lInvoiceID & " and R.SourceDocNO=N''"
         mSAFConnect.ExecuteSQL(sSQL, SAFTypeLibNET.SQLExecuteEnum.eSQLExecuteDefault)
 
