@@ -620,6 +620,10 @@ Partial Public Class EInvoiceExp
 				mInvoicesTotal = Nothing
 				sFileIDs = ""
 				sFailedIDs = ""
+				k = 0
+				l = 0
+				ReDim arrExportedIDs(5)
+				ReDim arrNotExpIDs(5)
 				domOB = New XmlDocument
 				domOB.PreserveWhitespace = True
 				nodeProcInstruct = domOB.CreateProcessingInstruction("xml", "version='1.0' encoding='UTF-8'")
@@ -714,7 +718,6 @@ Partial Public Class EInvoiceExp
 					mSAFObj.NextRec()
 				Loop 
 				
-				' k and l are not reset per file, so the joined lists are cumulative across files.
 				' An empty list keeps one empty element, so Join returns an empty string.
 				If l > 0 Then
 					ReDim Preserve arrNotExpIDs(l - 1)

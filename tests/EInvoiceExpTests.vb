@@ -60,9 +60,10 @@ Public Class EInvoiceExpTests
 
             host.Connect.Run("insert into SAFUserOption (Category, Name, OptValue) values ('E_Invoice', 'FileDocCount', '1')")
             Dim plugin = host.Plugin("EInvoiceExp")
-            host.Export(plugin, "SDInvoice", {1, 3})
-            Assert.Equal({"", "3"}, host.Value(plugin, "ErrorIDs"))
-            Assert.Single(Invoices(IO.File.ReadAllText(host.Value(plugin, "FileNames")(0))))
+            host.Export(plugin, "SDInvoice", {3, 4})
+            Assert.Equal({"3", ""}, host.Value(plugin, "ErrorIDs"))
+            Assert.Equal({"", "4"}, host.Value(plugin, "FileIDs"))
+            Assert.Single(Invoices(IO.File.ReadAllText(host.Value(plugin, "FileNames")(1))))
             Assert.Equal(1L, host.Scalar("select count(*) from SAFLog where RecID=3 and Description like '%registration no is empty%'"))
         End Using
     End Sub
@@ -93,6 +94,8 @@ Public Class EInvoiceExpTests
             Dim names As String() = host.Value(plugin, "FileNames")
             Assert.Equal({"out_01.xml", "out_02.xml", "out_03.xml"}, names.Select(Function(n) IO.Path.GetFileName(n)))
             Assert.Equal({"1", "2", "4"}, names.Select(Function(n) Invoices(IO.File.ReadAllText(n)).Single().Attribute("invoiceId").Value))
+            Assert.Equal({"1", "2", "4"}, host.Value(plugin, "FileIDs"))
+            Assert.Equal({"", "", ""}, host.Value(plugin, "ErrorIDs"))
         End Using
     End Sub
 
