@@ -132,14 +132,6 @@ Partial Public Class EInvoiceExp
 		ReDim ArraySDIDs(-1)
 		ReDim sErrorIDs(-1)
 		ReDim IDerrText(-1)
-		
-		k = 0
-		
-		l = 0
-		
-		ReDim arrExportedIDs(5)
-		
-		ReDim arrNotExpIDs(5)
 		' The proxy is optional. Without it vKaID stays 0 and the owner company is used later.
 		On Error Resume Next
 		objProxy = SAFServFunctions.ParamsValue(mProperties, New String() {"SBEProxy"})
