@@ -220,13 +220,14 @@ Partial Public Class EInvoiceExp
 				sFileIDs = CStr(SAFServFunctions.ParamsValue(xCom, New String() {"SPParams", "6", "Value"}))
 				sFailedIDs = CStr(SAFServFunctions.ParamsValue(xCom, New String() {"SPParams", "7", "Value"}))
 				xCom = Nothing
-				' When files are split, a procedure error is logged to SAFLog and the next batch
-				' continues. Otherwise the export aborts. mErrText is cleared after the loop, so
-				' these errors reach the caller only through SAFLog and the returned arrays.
+				' When files are split, a procedure error is logged to SAFLog under the batch's first
+				' ID and the next batch continues. Otherwise the export aborts. After the loop
+				' mErrText keeps only a failed PDF's error, so these errors reach the caller only
+				' through SAFLog and the returned arrays.
 				If (sSPError <> "") Then
 					mErrText = sSPError
 					If (FileRecCount > 0) Then
-						mSAFConnect.ExecuteSQL("insert into SAFLog (TS, Action, Description, SAFType, RecID, IDSAFUser)" & vbCrLf & "values (getdate(), 2, 'E-invoice export error! " & Replace(mErrText, "'", "''") & "', N'SDInvoice', " & CStr(mSAFObj.Field("ID")) & ", " & CStr(mSAFConnect.UserID) & ")", SQLExecuteEnum.SQLExecuteDefault)
+						mSAFConnect.ExecuteSQL("insert into SAFLog (TS, Action, Description, SAFType, RecID, IDSAFUser)" & vbCrLf & "values (getdate(), 2, 'E-invoice export error! " & Replace(mErrText, "'", "''") & "', N'SDInvoice', " & Split(Mid(LogStHeader, 2), ",")(0) & ", " & CStr(mSAFConnect.UserID) & ")", SQLExecuteEnum.SQLExecuteDefault)
 					Else
 						GoTo ERROR_EXPORT
 					End If
@@ -261,7 +262,7 @@ Partial Public Class EInvoiceExp
 					For Each elNode In elCollection
 						' invoiceId must convert to Integer. For consignment documents the
 						' attachment reference is the linked IDRef.
-						Dim SbjId As Integer = elNode.Attributes.GetNamedItem("invoiceId").InnerText, crtref As Integer
+						Dim SbjId As Integer = elNode.Attributes.GetNamedItem("invoiceId").InnerText, crtref As Integer = 0
 						If mRefType = "SDConsignmD" Then
 							strSQL = "select IDRef from L_SDConsignmD with (nolock) where IDSDInvoice=" & CStr(SbjId)
 							objB = mServer.InitObject(strSQL, "", "", "", SAFRecordSetType.SAFDynaRecordSet)
@@ -270,6 +271,7 @@ Partial Public Class EInvoiceExp
 							objB = Nothing
 						End If
 						mErrText = AddAttachmentFile(elNode, SbjId, crtref, True)
+						If mErrText <> "" Then ExportError = mErrText
 					Next
 
 					domOB.Save(NewFileNm)
@@ -283,7 +285,7 @@ Partial Public Class EInvoiceExp
 			SAFServFunctions.ParamsValue(mProperties, New String() {"FileIDs"}) = ArraySDIDs
 			SAFServFunctions.ParamsValue(mProperties, New String() {"ErrorIDs"}) = sErrorIDs
 			SAFServFunctions.ParamsValue(mProperties, New String() {"FileIDText"}) = IDerrText
-			mErrText = ""
+			mErrText = ExportError
 			GoTo EXIT_EXPORT
 		End If
 

@@ -486,7 +486,7 @@ Partial Public Class EInvoiceExp
         EndDOMElement(domParty, 3)
       End If
 
-      If deliveryPartyFieldName <> "" Then
+      If InStr(deliveryPartyFieldName_SELECT, "DeliveryPartyAddress") > 0 Then
         StartDOMElement(domParty, domParties, "DeliveryParty", 3)
 
         ' Only address and city come from the configured delivery fields. Everything else
@@ -1186,14 +1186,14 @@ Partial Public Class EInvoiceExp
     ' Whitespace before the closing tag keeps the output indented.
     domInvoice.AppendChild(domOB.CreateTextNode(vbCrLf & vbTab))
 
+    ' Written only after the whole element is built. If the update fails, the invoice is not
+    ' appended and False is returned.
+    mSAFConnect.ExecuteSQL("update L_SDInvoice set EInvoiceTS=getdate() where IDRef=" & SDInvoiceID, SQLExecuteEnum.sqlINSERT)
+
     ' Run totals change only for exported invoices. The total adds the payable amount, not the
     ' invoice total.
     mInvoicesNumber = mInvoicesNumber + 1
     mInvoicesTotal = mInvoicesTotal + dueA
-
-    ' Written only after the whole element is built. If the update fails, the invoice is not
-    ' appended and False is returned.
-    mSAFConnect.ExecuteSQL("update L_SDInvoice set EInvoiceTS=getdate() where IDRef=" & SDInvoiceID, SQLExecuteEnum.sqlINSERT)
 
     ExportInvoice = True
 

@@ -164,7 +164,7 @@ Partial Public Class EInvoiceExp
             ' An older file is removed so that the File.Exists check after printing reflects only
             ' this export.
             If File.Exists(PDFFileName) Then File.Delete(PDFFileName)
-            ' Any error from here on ends the function without assigning its result.
+            ' Any error from here on ends the function with the error's description as its result.
             On Error GoTo ErrorLbl
             If mRefType = "SDConsignmD" Then
                 eInvPrint.ExportReport(ReportID, SourceID, PDFFileName)
@@ -224,6 +224,7 @@ Partial Public Class EInvoiceExp
         AddAttachmentFile = ""
         Exit Function
 ErrorLbl:
+        AddAttachmentFile = Err.Description
     End Function
 
 End Class

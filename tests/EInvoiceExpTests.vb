@@ -126,6 +126,8 @@ Public Class EInvoiceExpTests
         Using host = EInvoiceExpTests.Host("insert into SAFUserOption (Category, Name, OptValue) values ('E_Invoice', 'DeliveryParty', 'Owner.LocationAddr')")
             Dim delivery = Invoices(host.Export(host.Plugin("EInvoiceExp"), "SDInvoice", {1}))(0).Element("InvoiceParties").Element("DeliveryParty")
             Assert.Equal("Main 1", delivery.Descendants("PostalAddress1").Single().Value)
+            host.Connect.Run("update SAFUserOption set OptValue='Owner.NoSuchField' where Name='DeliveryParty'")
+            Assert.Null(Invoices(host.Export(host.Plugin("EInvoiceExp"), "SDInvoice", {1}, "unknown.xml"))(0).Element("InvoiceParties").Element("DeliveryParty"))
         End Using
     End Sub
 

@@ -30,6 +30,13 @@ Public Class EInvoiceProcedureTests
             Assert.Equal({"1", "INV-1"}, {invoice.Attribute("invoiceId").Value, invoice.Element("InvoiceInformation").Element("InvoiceNumber").Value})
             Assert.StartsWith("%PDF", Text.Encoding.ASCII.GetString(Convert.FromBase64String(invoice.Element("AttachmentFile").Element("FileBase64").Value)))
             Assert.Equal({"10"}, host.Value(plugin, "FileIDs"))
+            host.Connect.Run("insert into GDocument (ID, RefType, SourceDocNo, DocDate, IDGRCompany) values (11, 'SDConsignmD', 'CON-11', '2026-12-01', 2)")
+            host.Connect.Run("insert into L_SDConsignmD (IDRef, IDSDInvoice) values (11, null)")
+            host.Connect.Run("insert into SAFUserOption (Category, Name, OptValue) values ('E_Invoice', 'FileDocCount', '1')")
+            plugin = host.Plugin("EInvoiceExp")
+            host.Export(plugin, "SDConsignmD", {10, 11}, "split.xml")
+            Assert.Equal({"10", ""}, host.Value(plugin, "FileIDs"))
+            Assert.Equal(1L, host.Scalar("select count(*) from SAFLog where RecID=11"))
         End Using
     End Sub
 
