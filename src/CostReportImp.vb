@@ -76,6 +76,7 @@ Public Class CostReportImp
         mInvoiceData = FileName
 
         If Right(FileName, 4) <> ".xml" Then
+            ErrMes = UIStrings.SStr(UIStrings.safStrings.str_ErrLoadingXML)
             GoTo Local_Error
         End If
 
@@ -87,11 +88,13 @@ Public Class CostReportImp
         ElseIf CStr(ServFunctions.SAFServFunctions.ParamsValue(mProperties, "SAFType")) = "GDDPurchase" Then
             mRefType = "GDDPurchase"
         Else
+            ErrMes = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError) & CStr(ServFunctions.SAFServFunctions.ParamsValue(mProperties, "SAFType"))
             GoTo Local_Error
         End If
 
         mOwnerID = mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)
         If mOwnerID = 0 Then
+            ErrMes = UIStrings.SStr(UIStrings.safStrings.str_ErrOwnerData)
             GoTo Local_Error
         End If
 
@@ -231,6 +234,7 @@ Public Class CostReportImp
         domReport = Nothing
         mInvoiceNodeList = Nothing
         domOB = Nothing
+        xmlr.Close()
 
         If ServFunctions.SAFServFunctions.ParamsValue(mProperties, "KI") Then
             If ErrMes <> "" Then
@@ -362,7 +366,7 @@ Public Class CostReportImp
         End If
         sCompName = partyNode.SelectSingleNode("Name").InnerText
         If Not partyNode.SelectSingleNode("ContactData/MailAddress/City") Is Nothing Then
-            sCompAddr = partyNode.SelectSingleNode("ContactData/MailAddress/City").InnerText & "" & partyNode.SelectSingleNode("ContactData/MailAddress/PostalAddress1").InnerText & ", "
+            sCompAddr = partyNode.SelectSingleNode("ContactData/MailAddress/City").InnerText & ", " & partyNode.SelectSingleNode("ContactData/MailAddress/PostalAddress1").InnerText
         End If
         If Trim(sCompAddr) = "" And Not partyNode.SelectSingleNode("ContactData/LegalAddress/City") Is Nothing Then
             sCompAddr = partyNode.SelectSingleNode("ContactData/LegalAddress/City").InnerText & ", " & partyNode.SelectSingleNode("ContactData/LegalAddress/PostalAddress1").InnerText
@@ -488,7 +492,7 @@ Public Class CostReportImp
             End If
             sPartName = partyNode.SelectSingleNode("Name").InnerText
             If Not partyNode.SelectSingleNode("ContactData/MailAddress/City") Is Nothing Then
-                sPartAddr = partyNode.SelectSingleNode("ContactData/MailAddress/City").InnerText & "" & partyNode.SelectSingleNode("ContactData/MailAddress/PostalAddress1").InnerText & ", "
+                sPartAddr = partyNode.SelectSingleNode("ContactData/MailAddress/City").InnerText & ", " & partyNode.SelectSingleNode("ContactData/MailAddress/PostalAddress1").InnerText
             End If
             If Trim(sPartAddr) = "" And Not partyNode.SelectSingleNode("ContactData/LegalAddress/City") Is Nothing Then
                 sPartAddr = partyNode.SelectSingleNode("ContactData/LegalAddress/City").InnerText & ", " & partyNode.SelectSingleNode("ContactData/LegalAddress/PostalAddress1").InnerText
@@ -785,7 +789,7 @@ Public Class CostReportImp
         If rSAObj.IsValid Then
             lInvoiceID = rSAObj.Field("ID")
         Else
-            ImportInvoice = sExternalID & 37
+            ImportInvoice = sExternalID & Convert.ToString(rSAObj.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttribValidationError))
             GoTo ExitStep
         End If
 
@@ -1213,7 +1217,7 @@ ExitStep:
                 sFName(i) = ""
             End If
         Next
-        Return Replace(Trim(Join(sFName, " ")), "'", "''", , , vbTextCompare)
+        Return Trim(Join(sFName, " "))
     End Function
 
 

@@ -142,9 +142,9 @@ Public Class EInvoiceImp
 
         mInvoiceData = FileName
 
-        ' Option Compare Text makes this check case-insensitive. Other files end without error
-        ' text.
-        If Right(FileName, 4) <> ".xml" Then GoTo Done
+        ' Option Compare Text makes this check case-insensitive. Other files are refused as
+        ' unreadable XML.
+        If Right(FileName, 4) <> ".xml" Then ErrorDescription = UIStrings.SStr(UIStrings.safStrings.str_ErrLoadingXML) : GoTo Done
 
         ' mRefType is used as a table name in SQL and as the option category, so only these three
         ' values are accepted.
@@ -157,13 +157,14 @@ Public Class EInvoiceImp
         ElseIf CStr(SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "SAFType")) = "GDDPurchase" Then
             mRefType = "GDDPurchase"
         Else
+            ErrorDescription = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError) & CStr(SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "SAFType"))
             GoTo Done
         End If
 
         mOperator = Convert.ToString(ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Operator"))
 
         mOwnerID = mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)
-        If mOwnerID = 0 Then GoTo Done
+        If mOwnerID = 0 Then ErrorDescription = UIStrings.SStr(UIStrings.safStrings.str_ErrOwnerData) : GoTo Done
         mArticleID = mSAFConnect.GetUserOption(0, "E_Invoice", "GRArticle", 0, False)
         mCompanyID = mSAFConnect.GetUserOption(0, "E_Invoice", "GRCompany", 0, False)
         If mArticleID = 0 Or mCompanyID = 0 Then
@@ -313,6 +314,8 @@ Done:
 
         ' Reporting must not raise, so failures from here on are ignored.
         On Error Resume Next
+
+        xmlReader.Close()
 
         ErrorDescriptionDetails = ErrorDescriptionDetails & If(ErrorDescriptionDetails <> "" And ErrorSource <> "", vbNewLine, "") & ErrorSource
 
@@ -1160,6 +1163,8 @@ Done:
             ' as text, as a date, or as "ID" & type looked up by Code in that register.
             numberList = domInvoice.SelectNodes("SAF_RegGroup/SAF_Reg")
             For Each regsemsSafISO In numberList
+                mySafRegName = ""
+                RegData = ""
                 If regsemsSafISO.SelectSingleNode("type") IsNot Nothing Then
                     mySafRegName = GetSAFRegName(Trim(regsemsSafISO.SelectSingleNode("type").InnerText))
                 End If

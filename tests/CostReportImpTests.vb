@@ -105,6 +105,10 @@ Public Class CostReportImpTests
             Import(host, Report().Replace("</E_CostReport>", ""))
             Assert.Contains(host.Messages, Function(text) text.StartsWith("Invalid XML structure!"))
             Assert.Equal(0L, host.Scalar("select count(*) from GDocument"))
+            host.Connect.Run("delete from SAFOption where Category='Owner'")
+            Import(host, Report())
+            Assert.Contains(host.Messages, Function(text) text.StartsWith("Owner data missing!"))
+            Assert.DoesNotContain("Data import finished", host.Messages)
         End Using
     End Sub
 
