@@ -92,6 +92,7 @@ Public Class RegisterExp
             filter = SAFObject.Filter
         End If
         mSAFType = SAFObject.SAFType
+        mRegisterName = ""
         mSAFConnect = SAFObject.SAFConnect
         mSAFObj = mSAFConnect.Parent.InitObject(mSAFType, "", filter, "", SAFRecordSetType.SAFCursorKeyset)
         ' An empty result ends the export with no file, no callback and no message.

@@ -54,9 +54,10 @@ Public Class RegisterExpTests
             Assert.Equal("pcs", items(0).Element("UnitCode").Value)
             Assert.Equal("2000", items(0).Element("SalesDetails").Element("AccountCode").Value)
 
-            Assert.Equal("Pieces", XDocument.Parse(host.Export(host.Plugin("RegisterExp", "Operator=Envoice"), "GRUnit")).Root.Element("Unit").Element("Name").Value)
+            Dim plugin = host.Plugin("RegisterExp", "Operator=Envoice")
+            Assert.Equal("Pieces", XDocument.Parse(host.Export(plugin, "GRUnit")).Root.Element("Unit").Element("Name").Value)
             host.Connect.Run("insert into GRProject (Code, Name) values ('P1', 'First')")
-            Dim dimension = XDocument.Parse(host.Export(host.Plugin("RegisterExp", "Operator=Envoice"), "GRProject")).Root.Element("Dimension")
+            Dim dimension = XDocument.Parse(host.Export(plugin, "GRProject")).Root.Element("Dimension")
             Assert.Equal("GRProject", dimension.Element("DimensionGroupCode").Value)
         End Using
     End Sub
