@@ -178,7 +178,7 @@ Public Class POSReportImp
 
 ' Reached both after success and after any error.
 finished:
-        SAFErrNumber = Erl()
+        SAFErrNumber = Err.Number
         SAFErrDescription = Err.Description
         ' Errors while notifying are ignored so cleanup always finishes.
         On Error Resume Next
@@ -260,7 +260,8 @@ err_CreateLogFile:
                 mystep = 6
             Catch e
                 mystep = 7
-                ' Only access-denied errors are retried, once, after a 100 ms wait.
+                ' Only access-denied errors are retried, once, after a 100 ms wait. Any other error
+                ' is raised again.
                 If TypeOf e Is System.Security.SecurityException OrElse TypeOf e Is UnauthorizedAccessException Then
                     mystep = 8
                     Thread.Sleep(100)
@@ -276,6 +277,8 @@ err_CreateLogFile:
                         GoTo beginning
                     End Try
                     mystep = 14
+                Else
+                    Throw
                 End If
                 mystep = 15
             End Try
