@@ -124,9 +124,9 @@ Module UIStrings
         Call Map_Str(safStrings.str_ErrAmountIsEmpty, "Amount is empty!", "Summa on täitmata!")
         Call Map_Str(safStrings.str_ErrQuantityIsEmpty, "Quantity is empty!", "Kogus on täitmata!")
         Call Map_Str(safStrings.str_ErrTaxPercent, "Tax percent is empty!", "Maksuprotsent on täitmata!")
-        ' Has no placeholder; SStr appends any passed value, so "Can not add " with "X" becomes
-        ' "Can not add X".
-        Call Map_Str(safStrings.str_ErrAdd, "Can not add ", " lisamine ebaõnnestus!")
+        ' The placeholder puts the item where each language needs it, so "X" gives "Can not add X"
+        ' and "X lisamine ebaõnnestus!".
+        Call Map_Str(safStrings.str_ErrAdd, "Can not add %s", "%s lisamine ebaõnnestus!")
 
         Call Map_Str(safStrings.str_ErrTaxMissing, "There is not current tax percent in SAF - ", "SAFis ei ole kasutusel maksu protsendiga ")
         Call Map_Str(safStrings.str_ErrCurrencyMissing, "Document currency is missing!", "Dokumendi valuuta puudub!")
