@@ -152,18 +152,14 @@ Partial Public Class EInvoiceExp
                 ' Only the first row is checked. E-mail has no length limit here.
                 If Len(Trim(rPartyAddress.Field("ContactName"))) > 70 Then
                     AddPartyElements = Trim(rPartyAddress.Field("ContactName")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenContactName)
-                    rPartyAddress.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
-                    Exit Function
                 ElseIf Len(Trim(rPartyAddress.Field("IdentityCode"))) > 15 Then
                     AddPartyElements = Trim(rPartyAddress.Field("IdentityCode")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenContactID)
-                    rPartyAddress.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
-                    Exit Function
                 ElseIf Len(Trim(rPartyAddress.Field("Phone"))) > 100 Then
                     AddPartyElements = Trim(rPartyAddress.Field("Phone")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenPhone)
-                    rPartyAddress.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
-                    Exit Function
                 ElseIf Len(Trim(rPartyAddress.Field("Fax"))) > 100 Then
                     AddPartyElements = Trim(rPartyAddress.Field("Fax")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenFax)
+                End If
+                If AddPartyElements <> "" Then
                     rPartyAddress.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
                     Exit Function
                 End If
