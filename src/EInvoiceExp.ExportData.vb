@@ -20,9 +20,9 @@ Partial Public Class EInvoiceExp
 		Dim i_crt As Integer
 		Dim bSilent As Boolean
 		Dim pBankAccountID As Integer
-		Dim vKaID As Integer
+		Dim vSellerID As Integer
+		Dim arrFailedIDs() As String
 		Dim arrExportedIDs() As String
-		Dim arrNotExpIDs() As String
 		Dim elNodeFooter As XmlElement
 		Dim elNodeHeader As XmlElement
 		Dim elCollection As XmlNodeList
@@ -33,18 +33,18 @@ Partial Public Class EInvoiceExp
 		Dim nodeProcInstruct As XmlNode
 		Dim objProxy As SAFSBEproxy
 		Dim sBankAccNo As String
-		Dim intSQLCount As Integer, z As Integer
+		Dim intRowsDone As Integer, z As Integer
 		Dim sSPError As String
 		Dim strRelErr As String = ""
 		Dim sFailedIDs As String
 		Dim ExportError As String
-		Dim sObjAlias As String
+		Dim sProcInput As String
 		Dim sCurObj As String
-		Dim FileCount As Integer
+		Dim BatchSize As Integer
 		Dim sErrorIDs() As String
 		Dim sFileId As String
 		Dim ArraySDIDs() As String
-		Dim IDerrText() As String
+		Dim FileIDTexts() As String
 		Dim NewFileNm As String
 		Dim ArraySDFiles() As String
 		Dim TempStr As String = ""
@@ -55,8 +55,8 @@ Partial Public Class EInvoiceExp
 		Dim sKeyFields As String
 		Dim xCom As ISAFParams
 		Dim FileRecCount As Integer
-		Dim LogStHeader As String
-		Dim SPFileIDs As String
+		Dim sBatchIDs As String
+		Dim sProcOptions As String
 		Dim strSQL As String = ""
 		Dim Name As String
 		Dim sFileContent As String
@@ -123,20 +123,20 @@ Partial Public Class EInvoiceExp
 		End If
 		sFileContent = ""
 		sSPError = ""
-		SPFileIDs = ""
-		sObjAlias = ""
-		intSQLCount = 0
-		LogStHeader = ""
+		sProcOptions = ""
+		sProcInput = ""
+		intRowsDone = 0
+		sBatchIDs = ""
 		ExportError = ""
 		ReDim ArraySDFiles(-1)
 		ReDim ArraySDIDs(-1)
 		ReDim sErrorIDs(-1)
-		ReDim IDerrText(-1)
-		' The proxy is optional. Without it vKaID stays 0 and the owner company is used later.
+		ReDim FileIDTexts(-1)
+		' The proxy is optional. Without it vSellerID stays 0 and the owner company is used later.
 		On Error Resume Next
 		objProxy = SAFServFunctions.ParamsValue(mProperties, New String() {"SBEProxy"})
 		If CInt(objProxy.Values("SellerID")) > 0 Then
-			vKaID = CInt(objProxy.Values("SellerID"))
+			vSellerID = CInt(objProxy.Values("SellerID"))
 		End If
 		objProxy = Nothing
 		On Error GoTo ERROR_EXPORT
@@ -145,35 +145,35 @@ Partial Public Class EInvoiceExp
 		' it. With 100, 105 documents stay in one file, while 120 give files of 100 and 20. i_crt
 		' = 1 marks split naming for the code-built path.
 		If (mSAFObj.Count < FileRecCount * 1.1) Or (FileRecCount = 0) Then
-			FileCount = mSAFObj.Count
+			BatchSize = mSAFObj.Count
 		Else
 			i_crt = 1
-			FileCount = FileRecCount
+			BatchSize = FileRecCount
 		End If
 		If CBool(mSAFConnect.GetOption(0, "StoredProcs", "ExportEInvoiceXML", 1, False)) Then
 			If CInt(SAFServFunctions.ParamsValue(mProperties, New String() {"BankAccountID"})) > 0 Then
-				SPFileIDs = SPFileIDs & "; BankAccountID:" & CInt(SAFServFunctions.ParamsValue(mProperties, New String() {"BankAccountID"}))
+				sProcOptions = sProcOptions & "; BankAccountID:" & CInt(SAFServFunctions.ParamsValue(mProperties, New String() {"BankAccountID"}))
 			ElseIf CBool(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "AskBankAccountOnExport", 0, False)) And Not mCallback Is Nothing Then
 				' Accounts are matched back by display name, so the first account with a duplicate
 				' name wins. No match leaves the ID 0. Cancel aborts with the generic error.
 				Dim objBankList As ISAFObject = mSAFConnect.Parent.InitObject("select ID, Name, ReferenceNo, IsDefault, PayerName" & vbCrLf & "from GRBankAccount" & vbCrLf & "where IDGRCompany=" & CInt(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)) & " and (ShowInReport<>0 or IsDefault<>0 or PayerName<>N'')" & vbCrLf & "order by IsDefault desc", "", "", "", SAFRecordSetType.SAFDynaRecordSet)
 				Dim i1 As Integer = 0
-				Dim arrBS(objBankList.Count - 1) As Object
-				Dim ParBankAccountID As String
-				Dim arrAID(objBankList.Count - 1) As Object
+				Dim arrAccountNames(objBankList.Count - 1) As Object
+				Dim sChosenAccount As String
+				Dim arrAccountIDs(objBankList.Count - 1) As Object
 				Do While Not objBankList.EOF
-					arrBS(i1) = objBankList.Field("Name")
-					arrAID(i1) = objBankList.Field("ID")
+					arrAccountNames(i1) = objBankList.Field("Name")
+					arrAccountIDs(i1) = objBankList.Field("ID")
 					i1 = i1 + 1
 					objBankList.NextRec()
 				Loop
 				xCom = mSAFConnect.Parent.newISAFParams
-				SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}) = arrBS
+				SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}) = arrAccountNames
 				If mCallback.InputBox(1001, xCom, SAFMsgBoxStyle.OKCancel, "") Then
-					ParBankAccountID = CStr(SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}))
-					For i = 0 To UBound(arrBS, 1)
-						If CStr(arrBS(i)) = ParBankAccountID Then
-							pBankAccountID = CInt(arrAID(i))
+					sChosenAccount = CStr(SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}))
+					For i = 0 To UBound(arrAccountNames, 1)
+						If CStr(arrAccountNames(i)) = sChosenAccount Then
+							pBankAccountID = CInt(arrAccountIDs(i))
 							Exit For
 						End If
 					Next
@@ -181,31 +181,31 @@ Partial Public Class EInvoiceExp
 					GoTo ERROR_EXPORT
 				End If
 				objBankList = Nothing
-				SPFileIDs = SPFileIDs & "; BankAccountID:" & pBankAccountID
+				sProcOptions = sProcOptions & "; BankAccountID:" & pBankAccountID
 			End If
 			If CBool(SAFServFunctions.ParamsValue(mProperties, New String() {"EAK"})) Then
-				SPFileIDs = SPFileIDs & "; EAK:1"
+				sProcOptions = sProcOptions & "; EAK:1"
 			End If
-			If vKaID <> 0 Then SPFileIDs = SPFileIDs & "; OwnerID:" & vKaID
-			If CStr(SAFServFunctions.ParamsValue(mProperties, New String() {"InvoiceIDPrefix"})) <> "" Then SPFileIDs = SPFileIDs & "; InvoiceIDPrefix:" & CStr(SAFServFunctions.ParamsValue(mProperties, New String() {"InvoiceIDPrefix"}))
+			If vSellerID <> 0 Then sProcOptions = sProcOptions & "; OwnerID:" & vSellerID
+			If CStr(SAFServFunctions.ParamsValue(mProperties, New String() {"InvoiceIDPrefix"})) <> "" Then sProcOptions = sProcOptions & "; InvoiceIDPrefix:" & CStr(SAFServFunctions.ParamsValue(mProperties, New String() {"InvoiceIDPrefix"}))
 			i_crt = 0
-			' Each pass takes up to FileCount rows. The loop ends when the rows consumed equal the
+			' Each pass takes up to BatchSize rows. The loop ends when the rows consumed equal the
 			' selection count.
-			While intSQLCount <> mSAFObj.Count
+			While intRowsDone <> mSAFObj.Count
 				z = 0
-				LogStHeader = ""
-				While Not (mSAFObj.EOF Or z = FileCount)
-					LogStHeader = LogStHeader & "," & CStr(mSAFObj.Field("ID"))
+				sBatchIDs = ""
+				While Not (mSAFObj.EOF Or z = BatchSize)
+					sBatchIDs = sBatchIDs & "," & CStr(mSAFObj.Field("ID"))
 					z = z + 1
 					mSAFObj.NextRec()
 				End While
 				' For example, IDs 12 and 15 with bank 3 in EAK mode give IDs:12,15;
 				' BankAccountID:3; EAK:1.
-				sObjAlias = "IDs:" & Mid(LogStHeader, 2) & SPFileIDs
+				sProcInput = "IDs:" & Mid(sBatchIDs, 2) & sProcOptions
 				xCom = mSAFConnect.Parent.newISAFParams
 				SAFServFunctions.ParamsValue(xCom, New String() {"Name"}) = "ExportEInvoiceXML"
 				SAFServFunctions.AddSPParams(xCom, 1, 3, 1, 0, 0)
-				SAFServFunctions.AddSPParams(xCom, 2, 203, 1, sObjAlias, 0)
+				SAFServFunctions.AddSPParams(xCom, 2, 203, 1, sProcInput, 0)
 				SAFServFunctions.AddSPParams(xCom, 3, 203, 2, Nothing, 0)
 				SAFServFunctions.AddSPParams(xCom, 4, 203, 2, Nothing, 0)
 				SAFServFunctions.AddSPParams(xCom, 5, 200, 2, Nothing, 20)
@@ -227,7 +227,7 @@ Partial Public Class EInvoiceExp
 				If (sSPError <> "") Then
 					mErrText = sSPError
 					If (FileRecCount > 0) Then
-						mSAFConnect.ExecuteSQL("insert into SAFLog (TS, Action, Description, SAFType, RecID, IDSAFUser)" & vbCrLf & "values (getdate(), 2, 'E-invoice export error! " & Replace(mErrText, "'", "''") & "', N'SDInvoice', " & Split(Mid(LogStHeader, 2), ",")(0) & ", " & CStr(mSAFConnect.UserID) & ")", SQLExecuteEnum.SQLExecuteDefault)
+						mSAFConnect.ExecuteSQL("insert into SAFLog (TS, Action, Description, SAFType, RecID, IDSAFUser)" & vbCrLf & "values (getdate(), 2, 'E-invoice export error! " & Replace(mErrText, "'", "''") & "', N'SDInvoice', " & Split(Mid(sBatchIDs, 2), ",")(0) & ", " & CStr(mSAFConnect.UserID) & ")", SQLExecuteEnum.SQLExecuteDefault)
 					Else
 						GoTo ERROR_EXPORT
 					End If
@@ -244,8 +244,8 @@ Partial Public Class EInvoiceExp
 				ArraySDIDs(i_crt) = sFileIDs
 				ReDim Preserve sErrorIDs(i_crt)
 				sErrorIDs(i_crt) = sFailedIDs
-				ReDim Preserve IDerrText(i_crt)
-				IDerrText(i_crt) = sFileId
+				ReDim Preserve FileIDTexts(i_crt)
+				FileIDTexts(i_crt) = sFileId
 
 				IO.File.WriteAllText(NewFileNm, sFileContent)
 
@@ -262,15 +262,15 @@ Partial Public Class EInvoiceExp
 					For Each elNode In elCollection
 						' invoiceId must convert to Integer. For consignment documents the
 						' attachment reference is the linked IDRef.
-						Dim SbjId As Integer = elNode.Attributes.GetNamedItem("invoiceId").InnerText, crtref As Integer = 0
+						Dim DocID As Integer = elNode.Attributes.GetNamedItem("invoiceId").InnerText, RefID As Integer = 0
 						If mRefType = "SDConsignmD" Then
-							strSQL = "select IDRef from L_SDConsignmD with (nolock) where IDSDInvoice=" & CStr(SbjId)
+							strSQL = "select IDRef from L_SDConsignmD with (nolock) where IDSDInvoice=" & CStr(DocID)
 							objB = mServer.InitObject(strSQL, "", "", "", SAFRecordSetType.SAFDynaRecordSet)
-							If CInt(objB.Field("IDRef")) <> 0 Then crtref = CInt(objB.Field("IDRef"))
+							If CInt(objB.Field("IDRef")) <> 0 Then RefID = CInt(objB.Field("IDRef"))
 							objB.Attributes(ISAFObjectAttributeEnum.InsertVal) = True
 							objB = Nothing
 						End If
-						mErrText = AddAttachmentFile(elNode, SbjId, crtref, True)
+						mErrText = AddAttachmentFile(elNode, DocID, RefID, True)
 						If mErrText <> "" Then ExportError = mErrText
 					Next
 
@@ -278,26 +278,26 @@ Partial Public Class EInvoiceExp
 					domOB = Nothing
 				End If
 
-				intSQLCount = intSQLCount + z
+				intRowsDone = intRowsDone + z
 				i_crt = i_crt + 1
 			End While
 			SAFServFunctions.ParamsValue(mProperties, New String() {"FileNames"}) = ArraySDFiles
 			SAFServFunctions.ParamsValue(mProperties, New String() {"FileIDs"}) = ArraySDIDs
 			SAFServFunctions.ParamsValue(mProperties, New String() {"ErrorIDs"}) = sErrorIDs
-			SAFServFunctions.ParamsValue(mProperties, New String() {"FileIDText"}) = IDerrText
+			SAFServFunctions.ParamsValue(mProperties, New String() {"FileIDText"}) = FileIDTexts
 			mErrText = ExportError
 			GoTo EXIT_EXPORT
 		End If
 
-		mUseArticleClassification = CBool(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "UseArticleClassification", 0, False))
-		gContractID = CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "ContractID", CStr(""), False))
-		gIBANToAccountNumber = CBool(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "IBANToAccountNumber", 0, False))
-		gAddDebtsToDirectDebts = CBool(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "AddDebtsToDirectDebits", CBool(True), False))
-		mContractNoRegister = CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "ContractNumber", CStr(""), False))
-		mFactoringContractNo = CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "FactoringContractNo", CStr(""), False))
-		mFactoringPartnerID = CInt(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "FactPartner", CInt(0), False))
-		mVersionNumber = CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "VersionNumber", CStr("1.2"), False))
-		tProductIDField = CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "SellerProductId", CStr(""), False))
+		mUseArticleClassification = CBool(mSAFConnect.GetUserOption(0, "E_Invoice", "UseArticleClassification", 0, False))
+		gContractID = CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "ContractID", "", False))
+		gIBANToAccountNumber = CBool(mSAFConnect.GetUserOption(0, "E_Invoice", "IBANToAccountNumber", 0, False))
+		gAddDebtsToDirectDebts = CBool(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "AddDebtsToDirectDebits", True, False))
+		mContractNoRegister = CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "ContractNumber", "", False))
+		mFactoringContractNo = CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "FactoringContractNo", "", False))
+		mFactoringPartnerID = CInt(mSAFConnect.GetUserOption(0, "E_Invoice", "FactPartner", 0, False))
+		mVersionNumber = CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "VersionNumber", "1.2", False))
+		tProductIDField = CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "SellerProductId", "", False))
 		' SellerProductId becomes an SQL expression on alias A. NO gives an empty literal, blank
 		' gives A.Code, and an unknown GRArticle field also falls back to A.Code.
 		If tProductIDField = "NO" Then
@@ -321,18 +321,18 @@ Partial Public Class EInvoiceExp
 		
 		sDepIDType = ""
 		
-		Dim arrTLMR As ISAFObject
+		Dim objItemReserve As ISAFObject
 		
 		' Only global options with a non-empty value are read.
 		strSQL = "select replace(Name,N'ItemReserve.',N'') as Name, OptValue" & vbCrLf & "from SAFUserOption with (nolock)" & vbCrLf & "where Category=N'E_Invoice' and Name like N'ItemReserve.%' and cast(isnull(OptValue,N'') as nvarchar(127))<>N'' and IDSAFUser is null"
 		
-		arrTLMR = mSAFConnect.Parent.InitObject(strSQL, "", "", "", SAFRecordSetType.SAFDynaRecordSet)
+		objItemReserve = mSAFConnect.Parent.InitObject(strSQL, "", "", "", SAFRecordSetType.SAFDynaRecordSet)
 		
 		ctr = 0
-		Do While Not arrTLMR.EOF
+		Do While Not objItemReserve.EOF
 			j = 0
 			sDepIDType = ""
-			TempStr = Trim(CStr(arrTLMR.Field("OptValue")))
+			TempStr = Trim(CStr(objItemReserve.Field("OptValue")))
 			' get table type from Native Db table name
 			j = InStrRev(TempStr, ".", , vbTextCompare)
 			If j > 0 Then
@@ -371,7 +371,7 @@ Partial Public Class EInvoiceExp
 				' Columns are: option name without ItemReserve., field, object name, join column,
 				' field type. Only entries whose field exists are kept, so ctr counts kept rows.
 				ReDim Preserve mItemReserveFields(4, ctr)
-				mItemReserveFields(0, ctr) = Trim(CStr(arrTLMR.Field("Name")))
+				mItemReserveFields(0, ctr) = Trim(CStr(objItemReserve.Field("Name")))
 				mItemReserveFields(1, ctr) = sCurObj
 				mItemReserveFields(2, ctr) = Name
 				' The join column is D. for GDocument entries and R. otherwise. Partner.Code gives
@@ -383,13 +383,13 @@ Partial Public Class EInvoiceExp
 			End If
 			objC.Attributes(ISAFObjectAttributeEnum.InsertVal) = True
 			objC = Nothing
-			arrTLMR.NextRec()
+			objItemReserve.NextRec()
 		Loop 
-		arrTLMR.Attributes(ISAFObjectAttributeEnum.InsertVal) = True
-		arrTLMR = Nothing
+		objItemReserve.Attributes(ISAFObjectAttributeEnum.InsertVal) = True
+		objItemReserve = Nothing
 		
 		' add a custom field for department
-		TempStr = CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "Export_DepID", CStr(""), False))
+		TempStr = CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "Export_DepID", "", False))
 		If TempStr <> "" Then
 			' get table type from Native Db table name
 			j = InStrRev(TempStr, ".", , vbTextCompare)
@@ -427,7 +427,7 @@ Partial Public Class EInvoiceExp
 		End If
 		
 		' add a custom field for customer
-		TempStr = CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "CustomerRef", CStr(""), False))
+		TempStr = CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "CustomerRef", "", False))
 		If TempStr <> "" Then
 			' get table type from Native Db table name
 			j = InStrRev(TempStr, ".", , vbTextCompare)
@@ -464,11 +464,11 @@ Partial Public Class EInvoiceExp
 		End If
 		' The seller comes from the proxy SellerID, else the Owner GRCompany option. With neither,
 		' nothing is built and the generic error is reported.
-		If vKaID = 0 Then vKaID = CInt(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False))
-		If vKaID <> 0 Then
+		If vSellerID = 0 Then vSellerID = CInt(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False))
+		If vSellerID <> 0 Then
 			' Contact persons are ordered so the default and then the report-shown contact come
 			' first. Only the first row is read.
-			objB = mSAFConnect.Parent.InitObject("select C.Code, C.Name, C.RegNo, C.TaxOfficeCode, C.LocationAddr, C.LegalAddr, C.Phone, C.Fax" & vbCrLf & "   , (isnull(P.FirstName,N'')+N' '+isnull(P.SurName,N'')) as ContactName, P.IdentityCode, P.E_mail, C.LocationCity, C.LegalCity" & vbCrLf & "from GRCompany C left join GRCompContPerson P on C.ID=P.IDGRCompany" & vbCrLf & "where C.ID=" & CStr(vKaID) & vbCrLf & "order by cast(isnull(P.IsDefault,0) as int) desc, cast(isnull(P.ShowInReport,0) as int) desc", "", "", "", SAFRecordSetType.SAFDynaRecordSet)
+			objB = mSAFConnect.Parent.InitObject("select C.Code, C.Name, C.RegNo, C.TaxOfficeCode, C.LocationAddr, C.LegalAddr, C.Phone, C.Fax" & vbCrLf & "   , (isnull(P.FirstName,N'')+N' '+isnull(P.SurName,N'')) as ContactName, P.IdentityCode, P.E_mail, C.LocationCity, C.LegalCity" & vbCrLf & "from GRCompany C left join GRCompContPerson P on C.ID=P.IDGRCompany" & vbCrLf & "where C.ID=" & CStr(vSellerID) & vbCrLf & "order by cast(isnull(P.IsDefault,0) as int) desc, cast(isnull(P.ShowInReport,0) as int) desc", "", "", "", SAFRecordSetType.SAFDynaRecordSet)
 			If objB.EOF Then
 				mErrText = UIStrings.SStr(UIStrings.safStrings.str_ErrOwnerData)
 				
@@ -541,21 +541,21 @@ Partial Public Class EInvoiceExp
 			ElseIf CBool(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "AskBankAccountOnExport", 0, False)) And Not mCallback Is Nothing Then
 				Dim objBankList As ISAFObject = mSAFConnect.Parent.InitObject("select ID, Name, ReferenceNo, IsDefault, PayerName" & vbCrLf & "from GRBankAccount" & vbCrLf & "where IDGRCompany=" & CInt(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)) & " and (ShowInReport<>0 or IsDefault<>0 or PayerName<>N'')" & vbCrLf & "order by IsDefault desc", "", "", "", SAFRecordSetType.SAFDynaRecordSet)
 				Dim i1 As Integer = 0
-				Dim arrBS(objBankList.Count - 1) As Object, arrAID(objBankList.Count - 1) As Object
-				Dim ParBankAccountID As String
+				Dim arrAccountNames(objBankList.Count - 1) As Object, arrAccountIDs(objBankList.Count - 1) As Object
+				Dim sChosenAccount As String
 				Do While Not objBankList.EOF
-					arrBS(i1) = objBankList.Field("Name")
-					arrAID(i1) = objBankList.Field("ID")
+					arrAccountNames(i1) = objBankList.Field("Name")
+					arrAccountIDs(i1) = objBankList.Field("ID")
 					i1 = i1 + 1
 					objBankList.NextRec()
 				Loop
 				xCom = mSAFConnect.Parent.newISAFParams
-				SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}) = arrBS
+				SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}) = arrAccountNames
 				If mCallback.InputBox(1001, xCom, SAFMsgBoxStyle.OKCancel, "") Then
-					ParBankAccountID = CStr(SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}))
-					For i = 0 To UBound(arrBS, 1)
-						If CStr(arrBS(i)) = ParBankAccountID Then
-							pBankAccountID = CInt(arrAID(i))
+					sChosenAccount = CStr(SAFServFunctions.ParamsValue(xCom, New String() {"GRBankAccount"}))
+					For i = 0 To UBound(arrAccountNames, 1)
+						If CStr(arrAccountNames(i)) = sChosenAccount Then
+							pBankAccountID = CInt(arrAccountIDs(i))
 							Exit For
 						End If
 					Next
@@ -565,7 +565,7 @@ Partial Public Class EInvoiceExp
 				objBankList = Nothing
 				objB = mSAFConnect.Parent.InitObject("select A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name, A.IsDefault, A.ContractID, A.PayerName" & vbCrLf & "from GRBankAccount A with (nolock) inner join GRBank B with (nolock) on B.ID=A.IDGRBank" & vbCrLf & "where A.ID=" & CStr(pBankAccountID), "", "", "", SAFRecordSetType.SAFDynaRecordSet)
 			Else
-				objB = mSAFConnect.Parent.InitObject("SELECT A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name, A.IsDefault, A.ContractID, A.PayerName" & vbCrLf & "FROM GRBankAccount A INNER JOIN GRBank B ON B.ID=A.IDGRBank" & vbCrLf & "WHERE A.IDGRCompany=" & CStr(vKaID) & " AND (A.ShowInReport<>0 OR A.IsDefault<>0)" & vbCrLf & "ORDER BY A.IsDefault DESC", "", "", "", SAFRecordSetType.SAFDynaRecordSet)
+				objB = mSAFConnect.Parent.InitObject("SELECT A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name, A.IsDefault, A.ContractID, A.PayerName" & vbCrLf & "FROM GRBankAccount A INNER JOIN GRBank B ON B.ID=A.IDGRBank" & vbCrLf & "WHERE A.IDGRCompany=" & CStr(vSellerID) & " AND (A.ShowInReport<>0 OR A.IsDefault<>0)" & vbCrLf & "ORDER BY A.IsDefault DESC", "", "", "", SAFRecordSetType.SAFDynaRecordSet)
 			End If
 			If objB.EOF Then
 				mErrText = UIStrings.SStr(UIStrings.safStrings.str_ErrOwnerData)
@@ -608,7 +608,7 @@ Partial Public Class EInvoiceExp
 			' mErrText stays non-empty while building, so any jump to ERROR_EXPORT reports a
 			' failure.
 			mErrText = UIStrings.SStr(UIStrings.safStrings.str_ExpDataError)
-			Do While intSQLCount <> mSAFObj.Count
+			Do While intRowsDone <> mSAFObj.Count
 				z = 0
 				mInvoicesNumber = Nothing
 				mInvoicesTotal = Nothing
@@ -616,8 +616,8 @@ Partial Public Class EInvoiceExp
 				sFailedIDs = ""
 				k = 0
 				l = 0
+				ReDim arrFailedIDs(5)
 				ReDim arrExportedIDs(5)
-				ReDim arrNotExpIDs(5)
 				domOB = New XmlDocument
 				domOB.PreserveWhitespace = True
 				nodeProcInstruct = domOB.CreateProcessingInstruction("xml", "version='1.0' encoding='UTF-8'")
@@ -639,7 +639,7 @@ Partial Public Class EInvoiceExp
 				AddDOMElement(elNodeHeader, "Date", Today, 2, False)
 				AddDOMElement(elNodeHeader, "FileId", sFileId, 2, False)
 				AddDOMElement(elNodeHeader, "AppId", "EARVE", 2, False)
-				If CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "VersionNumber", CStr(""), False)) = "1.11" Then
+				If CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "E_Invoice", "VersionNumber", "", False)) = "1.11" Then
 					mVersionNumber = "1.11"
 				Else
 					mVersionNumber = "1.2"
@@ -653,7 +653,7 @@ Partial Public Class EInvoiceExp
 					AddDOMElement(elNodeHeader, "SenderId", "DANSKE", 2, False)
 					AddDOMElement(elNodeHeader, "ReceiverId", "DANSKE", 2, False)
 					If mOBankAccount(4, 0) = "" Then
-						AddDOMElement(elNodeHeader, "ContractId", CStr(mSAFConnect.GetUserOption(CShort(0), "E_Invoice", "ContractID", CStr(""), False)), 2, False)
+						AddDOMElement(elNodeHeader, "ContractId", CStr(mSAFConnect.GetUserOption(0, "E_Invoice", "ContractID", "", False)), 2, False)
 					Else
 						AddDOMElement(elNodeHeader, "ContractId", mOBankAccount(4, 0), 2, False)
 					End If
@@ -671,21 +671,21 @@ Partial Public Class EInvoiceExp
 				
 				elNodeHeader = Nothing
 				
-				' Here arrExportedIDs collects the IDs for which ExportInvoice returned False, and
-				' arrNotExpIDs the IDs that succeeded. They feed ErrorIDs and FileIDs
+				' Here arrFailedIDs collects the IDs for which ExportInvoice returned False, and
+				' arrExportedIDs the IDs that succeeded. They feed ErrorIDs and FileIDs
 				' respectively.
-				Do Until mSAFObj.EOF Or (z = FileCount)
+				Do Until mSAFObj.EOF Or (z = BatchSize)
 					' The ID arrays grow in steps of 1000 to limit ReDim Preserve calls.
-					If k > UBound(arrExportedIDs, 1) Then
+					If k > UBound(arrFailedIDs, 1) Then
+						ReDim Preserve arrFailedIDs(UBound(arrFailedIDs, 1) + 1000)
+					End If
+
+					If l > UBound(arrExportedIDs, 1) Then
 						ReDim Preserve arrExportedIDs(UBound(arrExportedIDs, 1) + 1000)
 					End If
 
-					If l > UBound(arrNotExpIDs, 1) Then
-						ReDim Preserve arrNotExpIDs(UBound(arrNotExpIDs, 1) + 1000)
-					End If
-
 					If Not ExportInvoice(mSAFObj) Then
-						arrExportedIDs(k) = CStr(mSAFObj.Field("ID"))
+						arrFailedIDs(k) = CStr(mSAFObj.Field("ID"))
 						k = k + 1
 
 						If FileRecCount > 0 Then
@@ -695,7 +695,7 @@ Partial Public Class EInvoiceExp
 							GoTo ERROR_EXPORT
 						End If
 					Else
-						arrNotExpIDs(l) = CStr(mSAFObj.Field("ID"))
+						arrExportedIDs(l) = CStr(mSAFObj.Field("ID"))
 						l = l + 1
 					End If
 
@@ -714,20 +714,20 @@ Partial Public Class EInvoiceExp
 				
 				' An empty list keeps one empty element, so Join returns an empty string.
 				If l > 0 Then
-					ReDim Preserve arrNotExpIDs(l - 1)
-				Else
-					ReDim Preserve arrNotExpIDs(0)
-				End If
-
-				If k > 0 Then
-					ReDim Preserve arrExportedIDs(k - 1)
+					ReDim Preserve arrExportedIDs(l - 1)
 				Else
 					ReDim Preserve arrExportedIDs(0)
 				End If
 
-				sFileIDs = Join(arrNotExpIDs, ",")
+				If k > 0 Then
+					ReDim Preserve arrFailedIDs(k - 1)
+				Else
+					ReDim Preserve arrFailedIDs(0)
+				End If
 
-				sFailedIDs = Join(arrExportedIDs, ",")
+				sFileIDs = Join(arrExportedIDs, ",")
+
+				sFailedIDs = Join(arrFailedIDs, ",")
 
 				domE_Invoice.AppendChild(domOB.CreateTextNode(vbCrLf & vbTab))
 				elNodeFooter = domOB.CreateElement("Footer")
@@ -747,8 +747,8 @@ Partial Public Class EInvoiceExp
 					ArraySDIDs(i_crt - 1) = sFileIDs
 					ReDim Preserve sErrorIDs(i_crt - 1)
 					sErrorIDs(i_crt - 1) = sFailedIDs
-					ReDim Preserve IDerrText(i_crt - 1)
-					IDerrText(i_crt - 1) = sFileId
+					ReDim Preserve FileIDTexts(i_crt - 1)
+					FileIDTexts(i_crt - 1) = sFileId
 				Else
 					NewFileNm = FileName
 					ReDim Preserve ArraySDFiles(0)
@@ -757,8 +757,8 @@ Partial Public Class EInvoiceExp
 					ArraySDIDs(0) = sFileIDs
 					ReDim Preserve sErrorIDs(0)
 					sErrorIDs(0) = sFailedIDs
-					ReDim Preserve IDerrText(0)
-					IDerrText(0) = sFileId
+					ReDim Preserve FileIDTexts(0)
+					FileIDTexts(0) = sFileId
 				End If
 				' VALIDATION ...
 				domOB.Save(NewFileNm)
@@ -781,7 +781,7 @@ Partial Public Class EInvoiceExp
 				domE_Invoice.SetAttribute("noNamespaceSchemaLocation", "http://www.w3.org/2001/XMLSchema-instance", "e-invoice_ver" & mVersionNumber & ".xsd")
 
 				domOB.Save(NewFileNm)
-				intSQLCount = intSQLCount + z
+				intRowsDone = intRowsDone + z
 				i_crt = i_crt + 1
 				domE_Invoice = Nothing : domOB = Nothing
 			Loop 
@@ -789,7 +789,7 @@ Partial Public Class EInvoiceExp
 			SAFServFunctions.ParamsValue(mProperties, New String(){"FileNames"}) = ArraySDFiles
 			SAFServFunctions.ParamsValue(mProperties, New String(){"FileIDs"}) = ArraySDIDs
 			SAFServFunctions.ParamsValue(mProperties, New String(){"ErrorIDs"}) = sErrorIDs
-			SAFServFunctions.ParamsValue(mProperties, New String(){"FileIDText"}) = IDerrText
+			SAFServFunctions.ParamsValue(mProperties, New String(){"FileIDText"}) = FileIDTexts
 			If ExportError <> "" Then
 				mErrText = ExportError
 			End If
@@ -800,9 +800,6 @@ Partial Public Class EInvoiceExp
 ERROR_EXPORT: 
 		
 		If Err.Number <> 0 Or mErrText <> "" Then
-			GoTo ERROR_EXPORT_1
-			Resume
-ERROR_EXPORT_1: 
 			If mErrText = "" Then
 				mErrText = "Error: "
 			End If
