@@ -63,11 +63,11 @@ Partial Public Class EInvoiceExp
         Dim ReportID As Integer, i As Integer, n As Integer, d As Integer
         Dim rsPrintReport As ISAFObject
         Dim PDFFileName As String
-        Dim FOP As String = ""
+        Dim PDFNameText As String = ""
         Dim bytReportFileStream() As Byte, ReportFileStream64 As String
         Dim objAttachmentFile As XmlElement = Nothing, child As XmlNode
-        Dim NumElem As Integer, strArray() As String, PrintField As ISAFObject, TranslateName As String, Dato As Object
-        Dim Indice As String
+        Dim NumElem As Integer, strArray() As String, PrintField As ISAFObject, FieldName As String, FieldValue As Object
+        Dim PDFNamePattern As String
         ' When the PDF already exists, ReportID stays 0, so nothing is printed and the existing
         ' file is used.
         If Not ParamsValue(mProperties, "PDFFileExist") Then
@@ -103,8 +103,8 @@ Partial Public Class EInvoiceExp
             ' The pattern is a "+"-separated list of quoted literals and field names, joined
             ' without separators. Dates are written as ddmmyy and numeric fields as "0.00", so 42
             ' becomes "42.00".
-            Indice = Trim(mSAFConnect.GetUserOption(0, "E_Invoice", "PDFFileName", "SourceDocNo+'.'+DocDate", False))
-            strArray = Split(Indice, "+")
+            PDFNamePattern = Trim(mSAFConnect.GetUserOption(0, "E_Invoice", "PDFFileName", "SourceDocNo+'.'+DocDate", False))
+            strArray = Split(PDFNamePattern, "+")
             NumElem = UBound(strArray)
             ' Consignment documents are read and printed by SourceID, all others by ID.
             If mRefType = "SDConsignmD" Then
@@ -118,7 +118,7 @@ Partial Public Class EInvoiceExp
                     ' Any token containing an apostrophe is taken as a literal. Its first and last
                     ' characters are dropped, so "'.'" adds ".".
                     If InStr(1, strArray(n), "'", CompareMethod.Binary) > 0 Then
-                        FOP = FOP & Mid(strArray(n), 2, Len(strArray(n)) - 2)
+                        PDFNameText = PDFNameText & Mid(strArray(n), 2, Len(strArray(n)) - 2)
                     Else
                         ' The loop leaves i on the last dot and d just after it. For example,
                         ' "Customer.Name" gives i = 9 and d = 10, so the object path is "Customer"
@@ -130,19 +130,19 @@ Partial Public Class EInvoiceExp
                                 d = i + 1
                             End While
                             PrintField = rsPrintReport.Field(Mid(strArray(n), 1, i - 1))
-                            TranslateName = UCase(Mid(strArray(n), d))
+                            FieldName = UCase(Mid(strArray(n), d))
                         Else
                             PrintField = rsPrintReport
-                            TranslateName = UCase(strArray(n))
+                            FieldName = UCase(strArray(n))
                         End If
-                        Dato = PrintField.Field(TranslateName)
-                        If PrintField.Fields(TranslateName).FType = SAFDataType.safDate Then
-                            FOP = FOP & Vb6Format(Dato, "ddmmyy")
-                        ElseIf PrintField.Fields(TranslateName).FType = SAFDataType.safSmallInt Or PrintField.Fields(TranslateName).FType = SAFDataType.safTinyint Or PrintField.Fields(TranslateName).FType = SAFDataType.safCurrency Or
-                                PrintField.Fields(TranslateName).FType = SAFDataType.safInt Or PrintField.Fields(TranslateName).FType = SAFDataType.safJoinSO Or PrintField.Fields(TranslateName).FType = SAFDataType.safFloat Then
-                            FOP = FOP & Vb6Format(CDec(Dato), "0.00")
+                        FieldValue = PrintField.Field(FieldName)
+                        If PrintField.Fields(FieldName).FType = SAFDataType.safDate Then
+                            PDFNameText = PDFNameText & Vb6Format(FieldValue, "ddmmyy")
+                        ElseIf PrintField.Fields(FieldName).FType = SAFDataType.safSmallInt Or PrintField.Fields(FieldName).FType = SAFDataType.safTinyint Or PrintField.Fields(FieldName).FType = SAFDataType.safCurrency Or
+                                PrintField.Fields(FieldName).FType = SAFDataType.safInt Or PrintField.Fields(FieldName).FType = SAFDataType.safJoinSO Or PrintField.Fields(FieldName).FType = SAFDataType.safFloat Then
+                            PDFNameText = PDFNameText & Vb6Format(CDec(FieldValue), "0.00")
                         Else
-                            FOP = FOP & Dato
+                            PDFNameText = PDFNameText & FieldValue
                         End If
                     End If
 
@@ -150,13 +150,13 @@ Partial Public Class EInvoiceExp
             Next n
             rsPrintReport.Attributes(ISAFObjectAttributeEnum.safAttrForceUpdate) = True
             rsPrintReport = Nothing
-            If FOP = "" Then
+            If PDFNameText = "" Then
                 ' With no pattern output, the last four characters of mFileName are dropped. For
                 ' example, "C:\Out\inv.xml" becomes "C:\Out\inv_xml.pdf".
                 PDFFileName = Left(mFileName, Len(mFileName) - 4) & "_xml.pdf"
             Else
                 ' The PDF goes in the same folder as mFileName.
-                PDFFileName = Left(mFileName, InStrRev(mFileName, "\")) & ReplaceFileNameChars(FOP) & "_xml.pdf"
+                PDFFileName = Left(mFileName, InStrRev(mFileName, "\")) & ReplaceFileNameChars(PDFNameText) & "_xml.pdf"
             End If
         End If
         If ReportID <> 0 Then

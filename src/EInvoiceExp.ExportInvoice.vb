@@ -15,7 +15,7 @@ Partial Public Class EInvoiceExp
   ''' <summary>
   ''' Builds one Invoice element for the given SDInvoice and adds it to domE_Invoice. Returns True
   ''' only when the whole element was built, the export timestamp was written and the element was
-  ''' appended. Every failure jumps to OnError_Renamed, which drops the element, so no partly
+  ''' appended. Every failure jumps to EXIT_INVOICE, which drops the element, so no partly
   ''' built invoice reaches the output. mErrText carries the message, and it can be empty when the
   ''' header row is not found.
   ''' </summary>
@@ -30,12 +30,12 @@ Partial Public Class EInvoiceExp
     Dim eItemEntryGr As XmlElement = Nothing
     Dim eAccountInfo As XmlElement = Nothing
     Dim eAcctngItmEntry As XmlElement = Nothing
-    Dim eBasicGSTItmEntry As XmlElement = Nothing
+    Dim eItemVAT As XmlElement = Nothing
 
     Dim deliveryPartyPosition As Integer
     Dim deliveryPartyFieldName As String = ""
     Dim deliveryPartyClassTable As String = ""
-    Dim PayingAcct As Integer
+    Dim PartnerID As Integer
 
     Dim i As Integer
 
@@ -43,8 +43,8 @@ Partial Public Class EInvoiceExp
     Dim BCUnpaidA As Decimal
     Dim dueA As Decimal
 
-    Dim who As String = ""
-    Dim whoName As String = ""
+    Dim deliveryOption As String = ""
+    Dim deliveryClass As String = ""
     Dim deliveryPartyFieldName_SELECT As String = ""
     Dim FactoringContractNo As String = ""
 
@@ -63,20 +63,20 @@ Partial Public Class EInvoiceExp
     Dim validInvoice As Boolean
 
     Dim rowNo As Integer
-    Dim currentRowNo As Integer
+    Dim invoiceRowCount As Integer
 
-    Dim Amount_Prev As Decimal
+    Dim rowsTotal As Decimal
 
-    Dim tmpTaxAmount As Decimal
+    Dim rowTaxAmount As Decimal
 
-    Dim cSAFUserOption As String = ""
+    Dim connectAttributes As String = ""
 
     Dim ItemReserve_SourceSelect As String
     Dim ItemReserve_GroupBy As String
 
     ' Runtime errors and every explicit GoTo below end at the same label. The invoice is
     ' appended only at the very end, so any abort leaves domE_Invoice unchanged.
-    On Error GoTo OnError_Renamed
+    On Error GoTo EXIT_INVOICE
 
     domInvoice = domOB.CreateElement("Invoice")
 
@@ -93,7 +93,7 @@ Partial Public Class EInvoiceExp
       ' A consignment without a linked invoice stops the export with a message.
       If CInt(SAFSelValues.Field("IDSDInvoice")) = 0 Then
         mErrText = UIStrings.SStr(UIStrings.safStrings.str_SDInvoiceMissing)
-        GoTo OnError_Renamed
+        GoTo EXIT_INVOICE
       Else
         IDGDocument = SDInvoiceID
         SDInvoiceID = SAFSelValues.Field("IDSDInvoice")
@@ -108,34 +108,34 @@ Partial Public Class EInvoiceExp
     ' The option is either "Class.Field" or a bare field of the source document. With
     ' "Worker.Address", the field is Address, the table is EREmployee and the subquery joins on
     ' D.IDWorker. With a bare "Address", the column is read as D.Address.
-    who = mSAFConnect.GetUserOption(0, "E_Invoice", "DeliveryParty")
+    deliveryOption = mSAFConnect.GetUserOption(0, "E_Invoice", "DeliveryParty")
 
-    If who <> "" Then
+    If deliveryOption <> "" Then
       ' The last dot separates the field from the class name, so everything before it becomes
-      ' whoName.
-      deliveryPartyPosition = InStrRev(who, ".", , CompareMethod.Text)
+      ' deliveryClass.
+      deliveryPartyPosition = InStrRev(deliveryOption, ".", , CompareMethod.Text)
 
       If deliveryPartyPosition > 0 Then
-        deliveryPartyFieldName = Right(who, Len(who) - deliveryPartyPosition)
+        deliveryPartyFieldName = Right(deliveryOption, Len(deliveryOption) - deliveryPartyPosition)
 
-        whoName = Left(who, deliveryPartyPosition - 1)
+        deliveryClass = Left(deliveryOption, deliveryPartyPosition - 1)
 
-        If whoName = "Worker" Then
+        If deliveryClass = "Worker" Then
           deliveryPartyClassTable = "EREmployee"
-        ElseIf whoName = "Partner" Or whoName = "Owner" Then
+        ElseIf deliveryClass = "Partner" Or deliveryClass = "Owner" Then
           deliveryPartyClassTable = "GRCompany"
-        ElseIf whoName = "PartnerBAcc" Or whoName = "OwnerBAcc" Then
+        ElseIf deliveryClass = "PartnerBAcc" Or deliveryClass = "OwnerBAcc" Then
           deliveryPartyClassTable = "GRBankAccount"
         Else
-          deliveryPartyClassTable = whoName
+          deliveryPartyClassTable = deliveryClass
         End If
 
-        ' The invoice must have a column named "ID" followed by whoName, because the subquery
+        ' The invoice must have a column named "ID" followed by deliveryClass, because the subquery
         ' matches X.ID against it.
-        deliveryPartyFieldName_SELECT = ", (select X." & deliveryPartyFieldName & " from " & deliveryPartyClassTable & " X with (nolock)" & " where X.ID=D.ID" & whoName & ") as DeliveryPartyAddress"
+        deliveryPartyFieldName_SELECT = ", (select X." & deliveryPartyFieldName & " from " & deliveryPartyClassTable & " X with (nolock)" & " where X.ID=D.ID" & deliveryClass & ") as DeliveryPartyAddress"
       Else
-        deliveryPartyFieldName = who
-        deliveryPartyFieldName_SELECT = ", D." & who & " as DeliveryPartyAddress"
+        deliveryPartyFieldName = deliveryOption
+        deliveryPartyFieldName_SELECT = ", D." & deliveryOption & " as DeliveryPartyAddress"
         deliveryPartyClassTable = mRefType
       End If
 
@@ -150,30 +150,30 @@ Partial Public Class EInvoiceExp
       SAFObj.Attributes(ISAFObjectAttributeEnum.saNoPreRetrieval) = True
       SAFObj = Nothing
 
-      who = mSAFConnect.GetUserOption(0, "E_Invoice", "DeliveryPartyCity")
+      deliveryOption = mSAFConnect.GetUserOption(0, "E_Invoice", "DeliveryPartyCity")
 
-      If who <> "" Then
-        deliveryPartyPosition = InStrRev(who, ".", , CompareMethod.Text)
+      If deliveryOption <> "" Then
+        deliveryPartyPosition = InStrRev(deliveryOption, ".", , CompareMethod.Text)
 
         If deliveryPartyPosition > 0 Then
-          deliveryPartyFieldName = Right(who, Len(who) - deliveryPartyPosition)
+          deliveryPartyFieldName = Right(deliveryOption, Len(deliveryOption) - deliveryPartyPosition)
 
-          whoName = Left(who, deliveryPartyPosition - 1)
+          deliveryClass = Left(deliveryOption, deliveryPartyPosition - 1)
 
-          If whoName = "Worker" Then
+          If deliveryClass = "Worker" Then
             deliveryPartyClassTable = "EREmployee"
-          ElseIf whoName = "Partner" Or whoName = "Owner" Then
+          ElseIf deliveryClass = "Partner" Or deliveryClass = "Owner" Then
             deliveryPartyClassTable = "GRCompany"
-          ElseIf whoName = "PartnerBAcc" Or whoName = "OwnerBAcc" Then
+          ElseIf deliveryClass = "PartnerBAcc" Or deliveryClass = "OwnerBAcc" Then
             deliveryPartyClassTable = "GRBankAccount"
           Else
-            deliveryPartyClassTable = whoName
+            deliveryPartyClassTable = deliveryClass
           End If
 
-          deliveryPartyFieldName_SELECT = deliveryPartyFieldName_SELECT & ", (select X." & deliveryPartyFieldName & " from " & deliveryPartyClassTable & " X with (nolock)" & " where X.ID=D.ID" & whoName & ") as DeliveryPartyCity"
+          deliveryPartyFieldName_SELECT = deliveryPartyFieldName_SELECT & ", (select X." & deliveryPartyFieldName & " from " & deliveryPartyClassTable & " X with (nolock)" & " where X.ID=D.ID" & deliveryClass & ") as DeliveryPartyCity"
         Else
-          deliveryPartyFieldName = who
-          deliveryPartyFieldName_SELECT = deliveryPartyFieldName_SELECT & ", D." & who & " as DeliveryPartyCity"
+          deliveryPartyFieldName = deliveryOption
+          deliveryPartyFieldName_SELECT = deliveryPartyFieldName_SELECT & ", D." & deliveryOption & " as DeliveryPartyCity"
           deliveryPartyClassTable = mRefType
         End If
 
@@ -237,7 +237,7 @@ Partial Public Class EInvoiceExp
     With qRS
       ' No header row means failure. mErrText is left as it was.
       If .EOF Then
-        GoTo OnError_Renamed
+        GoTo EXIT_INVOICE
       End If
 
       ' Checks run in order and the first failing one sets the message. With g_ELMOEInvoice all
@@ -283,7 +283,7 @@ Partial Public Class EInvoiceExp
       ' Every validation message is prefixed with the invoice number, e.g. "A-15: <message>".
       If validInvoice = False Then
         mErrText = Trim(.Field("SourceDocNo")) & ": " & mErrText
-        GoTo OnError_Renamed
+        GoTo EXIT_INVOICE
       End If
 
       ' dueA starts as the invoice total. Together with ApproxDifference_Prev it is the target
@@ -359,7 +359,7 @@ Partial Public Class EInvoiceExp
             Else
               If Len(Trim(SAFSelValues.Field("BankAccNo"))) > 35 Then
                 mErrText = Trim(SAFSelValues.Field("BankAccNo")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenBankAccNo)
-                GoTo OnError_Renamed
+                GoTo EXIT_INVOICE
               End If
 
               AddDOMAttribute(domInvoice, "channelAddress", Trim(SAFSelValues.Field("BankAccNo")))
@@ -399,7 +399,7 @@ Partial Public Class EInvoiceExp
         Else
           If Len(Trim(.Field("BankAccNo"))) > 35 Then
             mErrText = Trim(.Field("BankAccNo")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenBankAccNo)
-            GoTo OnError_Renamed
+            GoTo EXIT_INVOICE
           End If
           AddDOMAttribute(domInvoice, "channelAddress", Trim(.Field("BankAccNo")))
         End If
@@ -461,7 +461,7 @@ Partial Public Class EInvoiceExp
       mErrText = AddPartyElements("BuyerParty", 0, .Field("C_Code"), .Field("CompanyName"), .Field("DepId"), .Field("C_RegNo"), .Field("C_TaxOfficeCode"), Trim(.Field("FirstName")) & " " & Trim(.Field("SurName")), .Field("IdentityCode"), .Field("Phone"), .Field("Fax"), .Field("E_mail"), .Field("C_LegalAddr"), .Field("C_LegalCity"), .Field("C_LocationAddr"), .Field("C_LocationCity"))
 
       If mErrText <> "" Then
-        GoTo OnError_Renamed
+        GoTo EXIT_INVOICE
       End If
 
       EndDOMElement(domParty, 3)
@@ -480,7 +480,7 @@ Partial Public Class EInvoiceExp
         End If
 
         If mErrText <> "" Then
-          GoTo OnError_Renamed
+          GoTo EXIT_INVOICE
         End If
 
         EndDOMElement(domParty, 3)
@@ -494,7 +494,7 @@ Partial Public Class EInvoiceExp
         mErrText = AddPartyElements("DeliveryParty", 0, .Field("C_Code"), .Field("CompanyName"), .Field("DepId"), .Field("C_RegNo"), .Field("C_TaxOfficeCode"), Trim(.Field("FirstName")) & " " & Trim(.Field("SurName")), .Field("IdentityCode"), .Field("Phone"), .Field("Fax"), .Field("E_mail"), .Field("C_LegalAddr"), .Field("C_LegalCity"), .Field("DeliveryPartyAddress"), .Field("DeliveryPartyCity"))
 
         If mErrText <> "" Then
-          GoTo OnError_Renamed
+          GoTo EXIT_INVOICE
         End If
 
         EndDOMElement(domParty, 3)
@@ -507,7 +507,7 @@ Partial Public Class EInvoiceExp
 
 
       If mErrText <> "" Then
-        GoTo OnError_Renamed
+        GoTo EXIT_INVOICE
       End If
 
       EndDOMElement(domParty, 3)
@@ -520,7 +520,7 @@ Partial Public Class EInvoiceExp
         mErrText = AddPartyElements("PayerParty", If(mFactoringPartnerID = CInt(.Field("IDGRCompany")), 0, mFactoringPartnerID), .Field("F_Code"), .Field("F_Name"), "", .Field("F_RegNo"), .Field("F_TaxOfficeCode"), Trim(.Field("FirstName")) & " " & Trim(.Field("SurName")), .Field("IdentityCode"), .Field("Phone"), .Field("Fax"), .Field("E_mail"), .Field("F_LegalAddr"), .Field("F_LegalCity"), .Field("F_LocationAddr"), .Field("F_LocationCity"))
 
         If mErrText <> "" Then
-          GoTo OnError_Renamed
+          GoTo EXIT_INVOICE
         End If
 
         ' The factoring account is always written as IBAN, without the CheckIBAN test used for
@@ -596,7 +596,7 @@ Partial Public Class EInvoiceExp
 
           If (SAFObj.Fields.Exists(mContractNoRegister)) = False Then
             mErrText = UIStrings.SStr(UIStrings.safStrings.str_ErrContractNoRegister)
-            GoTo OnError_Renamed
+            GoTo EXIT_INVOICE
           End If
 
           SAFObj.Attributes(ISAFObjectAttributeEnum.saNoPreRetrieval) = True
@@ -668,20 +668,20 @@ Partial Public Class EInvoiceExp
 
         On Error Resume Next
 
-        cSAFUserOption = CStr(mSAFConnect.Attributes(ISAFConnectAttributeEnum.saStringAttributes))
+        connectAttributes = CStr(mSAFConnect.Attributes(ISAFConnectAttributeEnum.saStringAttributes))
 
-        If InStr(cSAFUserOption, "Prironex_EUR", CompareMethod.Text) > 0 Then
+        If InStr(connectAttributes, "Prironex_EUR", CompareMethod.Text) > 0 Then
           SAFSelValues = mServer.InitObject("select PrevDue, PrevPenalty from Prironex_EUR_toits.dbo.IBalance with (nolock) where InvoiceID=" & SDInvoiceID, "", "", "", SAFRecordSetType.rsOpenForwardOnly)
-        ElseIf InStr(cSAFUserOption, "Radix", CompareMethod.Text) > 0 Then
+        ElseIf InStr(connectAttributes, "Radix", CompareMethod.Text) > 0 Then
           SAFSelValues = mServer.InitObject("select PrevDue, PrevPenalty from Prironex_EUR_toits.dbo.IBalance_Radix with (nolock) where InvoiceID=" & SDInvoiceID, "", "", "", SAFRecordSetType.rsOpenForwardOnly)
-        ElseIf InStr(cSAFUserOption, "SYLANEX_Teenused", CompareMethod.Text) > 0 Then
+        ElseIf InStr(connectAttributes, "SYLANEX_Teenused", CompareMethod.Text) > 0 Then
           SAFSelValues = mServer.InitObject("select PrevDue, PrevPenalty from Prironex_EUR_toits.dbo.IBalance_SYLANEX with (nolock) where InvoiceID=" & SDInvoiceID, "", "", "", SAFRecordSetType.rsOpenForwardOnly)
         Else
           SAFSelValues = Nothing
         End If
 
         ' Normal error handling resumes right after the optional lookups.
-        On Error GoTo OnError_Renamed
+        On Error GoTo EXIT_INVOICE
 
         If SAFSelValues IsNot Nothing Then
           If SAFSelValues.EOF = False Then
@@ -948,7 +948,7 @@ Partial Public Class EInvoiceExp
     rowNo = 1
     ' The last-row adjustment fires only when the counter equals the SDInvoiceRow count, so it
     ' applies only if the row query returns that many rows.
-    currentRowNo = CInt(qRS.Field("rowCount"))
+    invoiceRowCount = CInt(qRS.Field("rowCount"))
 
     With SAFSelValues
       Do Until .EOF
@@ -956,20 +956,20 @@ Partial Public Class EInvoiceExp
         ' A zero row VAT is recomputed from amount and rate to 2 decimals, e.g. 80.00 at 20
         ' gives 16.00.
         If CDec(.Field("TaxAmount")) = 0 Then
-          tmpTaxAmount = SAFServFunctions.Round(CDec(.Field("Amount")) * CDec(.Field("TaxPercent")) / 100, 2)
+          rowTaxAmount = SAFServFunctions.Round(CDec(.Field("Amount")) * CDec(.Field("TaxPercent")) / 100, 2)
         Else
-          tmpTaxAmount = .Field("TaxAmount")
+          rowTaxAmount = .Field("TaxAmount")
         End If
 
         ' Running gross total of the rows. It starts at 0.
-        Amount_Prev = Amount_Prev + CDec(.Field("Amount")) + tmpTaxAmount
+        rowsTotal = rowsTotal + CDec(.Field("Amount")) + rowTaxAmount
 
-        If rowNo = currentRowNo Then
+        If rowNo = invoiceRowCount Then
           ' The last row's VAT absorbs the difference so the row totals match total plus
           ' rounding. For due 100.00, rounding 0.01 and rows summing to 100.02, the last VAT
           ' drops by 0.01.
-          If Amount_Prev <> dueA + ApproxDifference_Prev Then
-            tmpTaxAmount = (tmpTaxAmount + dueA + ApproxDifference_Prev) - Amount_Prev
+          If rowsTotal <> dueA + ApproxDifference_Prev Then
+            rowTaxAmount = (rowTaxAmount + dueA + ApproxDifference_Prev) - rowsTotal
           End If
         End If
 
@@ -977,10 +977,10 @@ Partial Public Class EInvoiceExp
 
         If Len(Trim(.Field("EAN"))) > 100 Then
           mErrText = Trim(.Field("EAN")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrItemEAN)
-          GoTo OnError_Renamed
+          GoTo EXIT_INVOICE
         ElseIf Len(Trim(.Field("ItemUnit"))) > 20 Then
           mErrText = Trim(.Field("ItemUnit")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrItemUnit)
-          GoTo OnError_Renamed
+          GoTo EXIT_INVOICE
         End If
 
         ' SellerProductId is limited to 20 characters, CustomerRef to 100 and Description to
@@ -1035,15 +1035,15 @@ Partial Public Class EInvoiceExp
           End If
         End If
 
-        StartDOMElement(eBasicGSTItmEntry, eItemEntry, "VAT", 5)
-        AddDOMElement(eBasicGSTItmEntry, "SumBeforeVAT", .Field("Amount"), 6, True)
-        AddDOMElement(eBasicGSTItmEntry, "VATRate", .Field("TaxPercent"), 6, True)
-        AddDOMElement(eBasicGSTItmEntry, "VATSum", tmpTaxAmount, 6, True)
+        StartDOMElement(eItemVAT, eItemEntry, "VAT", 5)
+        AddDOMElement(eItemVAT, "SumBeforeVAT", .Field("Amount"), 6, True)
+        AddDOMElement(eItemVAT, "VATRate", .Field("TaxPercent"), 6, True)
+        AddDOMElement(eItemVAT, "VATSum", rowTaxAmount, 6, True)
 
-        EndDOMElement(eBasicGSTItmEntry, 5)
+        EndDOMElement(eItemVAT, 5)
 
         ' Uses the adjusted VAT, so the last row's total includes the balancing difference.
-        AddDOMElement(eItemEntry, "ItemTotal", CDec(.Field("Amount")) + tmpTaxAmount, 5, True)
+        AddDOMElement(eItemEntry, "ItemTotal", CDec(.Field("Amount")) + rowTaxAmount, 5, True)
         EndDOMElement(eItemEntry, 4)
 
         rowNo = rowNo + 1
@@ -1072,11 +1072,11 @@ Partial Public Class EInvoiceExp
     ' the invoice date. mDueAmount_PartnerID remembers partners already handled in this run, so
     ' later invoices of the same partner get 0.
     If gAddDebtsToDirectDebts And Not CBool(qRS.Field("DisableEInvoiceDebts")) Then
-      PayingAcct = qRS.Field("IDPartner")
+      PartnerID = qRS.Field("IDPartner")
       validInvoice = False
 
       For i = 0 To UBound(mDueAmount_PartnerID, 1)
-        If mDueAmount_PartnerID(i) = PayingAcct Then
+        If mDueAmount_PartnerID(i) = PartnerID Then
           validInvoice = True
           Exit For
         End If
@@ -1108,7 +1108,7 @@ Partial Public Class EInvoiceExp
         If SAFSelValues.EOF = False Then
           ReDim Preserve mDueAmount_PartnerID(i + 1)
 
-          mDueAmount_PartnerID(UBound(mDueAmount_PartnerID, 1)) = PayingAcct
+          mDueAmount_PartnerID(UBound(mDueAmount_PartnerID, 1)) = PartnerID
 
           dueA = SAFSelValues.Field("DueBase")
         End If
@@ -1202,7 +1202,7 @@ Partial Public Class EInvoiceExp
 
 ' Both the normal exit and every failure pass here. The result stays False unless the export
 ' completed.
-OnError_Renamed:
+EXIT_INVOICE:
     qRS = Nothing
     domInvoice = Nothing
   End Function

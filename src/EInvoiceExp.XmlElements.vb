@@ -17,7 +17,7 @@ Partial Public Class EInvoiceExp
     Private Sub AddDOMAttribute(ByRef ParentNode As XmlElement, ByVal AttributeName As String, ByVal AttributeValue As String)
         Dim DOMAttr As XmlAttribute
         DOMAttr = domOB.CreateAttribute(AttributeName)
-        DOMAttr.Value = (AttributeValue)
+        DOMAttr.Value = AttributeValue
         ParentNode.SetAttributeNode(DOMAttr)
         DOMAttr = Nothing
     End Sub
@@ -31,9 +31,9 @@ Partial Public Class EInvoiceExp
         If sType = "Currency" Or sType = "Double" Or sType = "Decimal" Or ElementName = "FineRatePerDay" Then
             If CDec(ElementValue) = 0 Then
                 If ForceNumericValue Then
-                    ElementValue = CStr("0")
+                    ElementValue = "0"
                 Else
-                    ElementValue = CStr("")
+                    ElementValue = ""
                 End If
             ElseIf ElementName = "ItemAmount" Then
                 ' Rounds to four places, then CDbl drops trailing zeros, so 12.5 becomes "12.5".
@@ -115,9 +115,9 @@ Partial Public Class EInvoiceExp
                                      ByVal ContactFax As String, ByVal ContactEmail As String, _
                                      ByVal LegalAddr As String, ByVal LegalCity As String, _
                                      ByVal LocationAddr As String, ByVal LocationCity As String) As String
-        Dim DOMBuyerParty As XmlElement = Nothing
-        Dim DOMDOMAux As XmlElement = Nothing
-        Dim rPartyAddress As ISAFObject
+        Dim DOMContactData As XmlElement = Nothing
+        Dim DOMAddress As XmlElement = Nothing
+        Dim rContactPerson As ISAFObject
 
         ' UniqueCode is cut to 20 characters. DepId is cut to 100 and is written only for
         ' BuyerParty.
@@ -133,62 +133,62 @@ Partial Public Class EInvoiceExp
         AddDOMElement(domParty, "RegNumber", Trim(RegNumber), 4)
         AddDOMElement(domParty, "VATRegNumber", Trim(VATRegNumber), 4)
 
-        StartDOMElement(DOMBuyerParty, domParty, "ContactData", 4)
+        StartDOMElement(DOMContactData, domParty, "ContactData", 4)
         ' With IDGRCompany 0 the passed contact values are used. Otherwise the company's contact
         ' person is read, with the default one first, then those shown in reports.
         If IDGRCompany = 0 Then
-            AddDOMElement(DOMBuyerParty, "ContactName", Trim(ContactName), 5)
-            AddDOMElement(DOMBuyerParty, "ContactPersonCode", Trim(ContactPersonCode), 5)
-            AddDOMElement(DOMBuyerParty, "PhoneNumber", Trim(ContactPhone), 5)
-            AddDOMElement(DOMBuyerParty, "FaxNumber", Trim(ContactFax), 5)
-            AddDOMElement(DOMBuyerParty, "E-mailAddress", Trim(ContactEmail), 5)
+            AddDOMElement(DOMContactData, "ContactName", Trim(ContactName), 5)
+            AddDOMElement(DOMContactData, "ContactPersonCode", Trim(ContactPersonCode), 5)
+            AddDOMElement(DOMContactData, "PhoneNumber", Trim(ContactPhone), 5)
+            AddDOMElement(DOMContactData, "FaxNumber", Trim(ContactFax), 5)
+            AddDOMElement(DOMContactData, "E-mailAddress", Trim(ContactEmail), 5)
         Else
             ' IDGRCompany is an Integer, so the concatenated text holds only digits.
-            rPartyAddress = mServer.InitObject("SELECT Phone, Fax, (FirstName+N' '+SurName) as ContactName, IdentityCode, E_mail" & vbCrLf & _
+            rContactPerson = mServer.InitObject("SELECT Phone, Fax, (FirstName+N' '+SurName) as ContactName, IdentityCode, E_mail" & vbCrLf & _
             "FROM GRCompContPerson" & vbCrLf & _
             "WHERE IDGRCompany=" & CStr(IDGRCompany) & vbCrLf & _
                 "ORDER BY cast(IsDefault as int) DESC, cast(ShowInReport as int) DESC", "", "", "", SAFRecordSetType.saCmdText)
-            If Not rPartyAddress.EOF Then
+            If Not rContactPerson.EOF Then
                 ' Only the first row is checked. E-mail has no length limit here.
-                If Len(Trim(rPartyAddress.Field("ContactName"))) > 70 Then
-                    AddPartyElements = Trim(rPartyAddress.Field("ContactName")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenContactName)
-                ElseIf Len(Trim(rPartyAddress.Field("IdentityCode"))) > 15 Then
-                    AddPartyElements = Trim(rPartyAddress.Field("IdentityCode")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenContactID)
-                ElseIf Len(Trim(rPartyAddress.Field("Phone"))) > 100 Then
-                    AddPartyElements = Trim(rPartyAddress.Field("Phone")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenPhone)
-                ElseIf Len(Trim(rPartyAddress.Field("Fax"))) > 100 Then
-                    AddPartyElements = Trim(rPartyAddress.Field("Fax")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenFax)
+                If Len(Trim(rContactPerson.Field("ContactName"))) > 70 Then
+                    AddPartyElements = Trim(rContactPerson.Field("ContactName")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenContactName)
+                ElseIf Len(Trim(rContactPerson.Field("IdentityCode"))) > 15 Then
+                    AddPartyElements = Trim(rContactPerson.Field("IdentityCode")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenContactID)
+                ElseIf Len(Trim(rContactPerson.Field("Phone"))) > 100 Then
+                    AddPartyElements = Trim(rContactPerson.Field("Phone")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenPhone)
+                ElseIf Len(Trim(rContactPerson.Field("Fax"))) > 100 Then
+                    AddPartyElements = Trim(rContactPerson.Field("Fax")) & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrLenFax)
                 End If
                 If AddPartyElements <> "" Then
-                    rPartyAddress.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
+                    rContactPerson.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
                     Exit Function
                 End If
             End If
-            AddDOMElement(DOMBuyerParty, "ContactName", Trim(rPartyAddress.Field("ContactName")), 5)
-            AddDOMElement(DOMBuyerParty, "ContactPersonCode", Trim(rPartyAddress.Field("IdentityCode")), 5)
-            AddDOMElement(DOMBuyerParty, "PhoneNumber", Trim(rPartyAddress.Field("Phone")), 5)
-            AddDOMElement(DOMBuyerParty, "FaxNumber", Trim(rPartyAddress.Field("Fax")), 5)
-            AddDOMElement(DOMBuyerParty, "E-mailAddress", Trim(rPartyAddress.Field("E_mail")), 5)
-            rPartyAddress.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
-            rPartyAddress = Nothing
+            AddDOMElement(DOMContactData, "ContactName", Trim(rContactPerson.Field("ContactName")), 5)
+            AddDOMElement(DOMContactData, "ContactPersonCode", Trim(rContactPerson.Field("IdentityCode")), 5)
+            AddDOMElement(DOMContactData, "PhoneNumber", Trim(rContactPerson.Field("Phone")), 5)
+            AddDOMElement(DOMContactData, "FaxNumber", Trim(rContactPerson.Field("Fax")), 5)
+            AddDOMElement(DOMContactData, "E-mailAddress", Trim(rContactPerson.Field("E_mail")), 5)
+            rContactPerson.Attributes(ISAFObjectAttributeEnum.saCloseObjectForce Or ISAFObjectAttributeEnum.saUnlockObject) = True
+            rContactPerson = Nothing
         End If
         ' An address block is written only when its address text is non-empty. A city alone adds
         ' nothing.
         If Len(LegalAddr) > 0 Then
-            StartDOMElement(DOMDOMAux, DOMBuyerParty, "LegalAddress", 5)
-            AddDOMElement(DOMDOMAux, "PostalAddress1", LegalAddr, 6)
+            StartDOMElement(DOMAddress, DOMContactData, "LegalAddress", 5)
+            AddDOMElement(DOMAddress, "PostalAddress1", LegalAddr, 6)
             ' An empty city becomes a single space, so City gets text instead of being written
             ' empty.
-            AddDOMElement(DOMDOMAux, "City", If(LegalCity = "", " ", LegalCity), 6)
-            EndDOMElement(DOMDOMAux, 5)
+            AddDOMElement(DOMAddress, "City", If(LegalCity = "", " ", LegalCity), 6)
+            EndDOMElement(DOMAddress, 5)
         End If
         If Len(LocationAddr) > 0 Then
-            StartDOMElement(DOMDOMAux, DOMBuyerParty, "MailAddress", 5)
-            AddDOMElement(DOMDOMAux, "PostalAddress1", LocationAddr, 6)
-            AddDOMElement(DOMDOMAux, "City", If(LocationCity = "", " ", LocationCity), 6)
-            EndDOMElement(DOMDOMAux, 5)
+            StartDOMElement(DOMAddress, DOMContactData, "MailAddress", 5)
+            AddDOMElement(DOMAddress, "PostalAddress1", LocationAddr, 6)
+            AddDOMElement(DOMAddress, "City", If(LocationCity = "", " ", LocationCity), 6)
+            EndDOMElement(DOMAddress, 5)
         End If
-        EndDOMElement(DOMBuyerParty, 4)
+        EndDOMElement(DOMContactData, 4)
 
         AddPartyElements = ""
     End Function

@@ -112,7 +112,6 @@ Partial Public Class EInvoiceExp
     End Sub
 
     Private Function SAFImportExportNET_SetOptions(ByVal SAFObject As ISAFObject, ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
-        Dim i As Integer, ErrInfo As String
         ' SAFObject and Selection are not consulted; this always returns True, so the options step
         ' never stops an export.
         SAFImportExportNET_SetOptions = True
