@@ -115,11 +115,11 @@ Public Class EInvoiceImp
         Dim xmlSettings As System.Xml.XmlReaderSettings
         Dim xmlReader As System.Xml.XmlReader
         Dim vNodes As System.Xml.XmlNodeList
-        Dim EINVFound As Boolean
+        Dim invoiceErrorsFound As Boolean
         Dim ErrorDescription As String = ""
         Dim ErrorDescriptionDetails As String = ""
         Dim ErrorSource As String
-        Dim isErr As System.IO.StreamWriter
+        Dim errFile As System.IO.StreamWriter
         Dim frmMessages As SAF.SAFCompNET.frmImpMessagesBase
         Dim mCountInvoices As Integer
 
@@ -297,7 +297,7 @@ Public Class EInvoiceImp
             ' Successful lines are kept in the details too. Only lines not ending in "OK!" mark
             ' the file as having errors.
             If MsgText <> "" Then
-                If Right(MsgText, 3) <> "OK!" Then EINVFound = True
+                If Right(MsgText, 3) <> "OK!" Then invoiceErrorsFound = True
                 ErrorDescriptionDetails = ErrorDescriptionDetails & MsgText & vbNewLine
             End If
 
@@ -328,7 +328,7 @@ Done:
         If SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "KI") Then
             If ErrorDescription <> "" Then
                 SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = mInvoiceData & ": " & ErrorDescription
-            ElseIf EINVFound Then
+            ElseIf invoiceErrorsFound Then
                 SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = ErrorDescriptionDetails
             Else
                 SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = mSAFConnect.Parent.Translate(mRefType, SAFTypeLibNET.SAFLanguageEnum.safLanguageCurrent, SAFTypeLibNET.SAFLanguageEnum.safLanguageEST) & " " & mSAFConnect.Parent.Translate("Imporditud", SAFTypeLibNET.SAFLanguageEnum.safLanguageCurrent, SAFTypeLibNET.SAFLanguageEnum.safLanguageEST) & ": " & mInvoiceData
@@ -336,14 +336,14 @@ Done:
 
         Else
             If ErrorDescription = "" Then
-                If EINVFound Or (ErrorSource <> "") Then
+                If invoiceErrorsFound Or (ErrorSource <> "") Then
                     If SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "EAK") Then SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "EAKError") = "Import invoice error!" & vbNewLine & ErrorSource
 
                     ' The log sits next to the source, with ".xml" replaced by ".err". It is
                     ' opened for append, so earlier runs are kept.
-                    isErr = New IO.StreamWriter(Replace(FileName, ".xml", ".err"), True)
-                    isErr.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & ErrorDescriptionDetails & vbNewLine & ErrorSource)
-                    isErr.Close()
+                    errFile = New IO.StreamWriter(Replace(FileName, ".xml", ".err"), True)
+                    errFile.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & ErrorDescriptionDetails & vbNewLine & ErrorSource)
+                    errFile.Close()
 
                     If mCallback IsNot Nothing Then
                         mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.safNotifyFinalInstance, " ", Nothing)
@@ -387,7 +387,7 @@ Done:
     End Function
 
     ''' <summary>
-    ''' Imports the Invoice node in domInvoice into mRefType. The result starts with the ALError
+    ''' Imports the Invoice node in domInvoice into mRefType. The result starts with the resultPrefix
     ''' prefix and ends with "OK!" on success; otherwise it ends with the error text. The caller
     ''' treats any result not ending in "OK!" as a failure.
     ''' </summary>
@@ -397,41 +397,41 @@ Done:
         Dim aNode As System.Xml.XmlNode
         Dim numberList As System.Xml.XmlNodeList
 
-        Dim seller As System.Xml.XmlNode
+        Dim partnerParty As System.Xml.XmlNode
         Dim bankaccount As System.Xml.XmlNode
         Dim domInvoiceNode As System.Xml.XmlNode
-        Dim regsemsISO As System.Xml.XmlNode
-        Dim regsemsSafISO As System.Xml.XmlNode
+        Dim infoNode As System.Xml.XmlNode
+        Dim regNode As System.Xml.XmlNode
 
         Dim isBruto As Boolean
         Dim dealDate As Date
-        Dim myDate As Date
+        Dim invoiceDate As Date
         Dim paymentDate As Date
 
         Dim companyID As Integer
         Dim depID As Integer
         Dim currID As Integer
         Dim myID As Integer
-        Dim myProjectID As Integer
+        Dim safFileID As Integer
         Dim currCODE As String
-        Dim arName As String
+        Dim partyName As String
         Dim companyName As String
         Dim clearedName As String
         Dim compAddress As String
         Dim regNo As String
         Dim bankAccNo As String
-        Dim AL_BIC As String
+        Dim bankName As String
         Dim iban As String
         Dim guidCode As String
         Dim payToAccount As String
         Dim partnerName As String
         Dim fileId As String
-        Dim docKind As String
+        Dim invoiceNumber As String
         Dim contractNo As String
         Dim invoiceKind As String
-        Dim ALError As String
-        Dim CustomContent As String
-        Dim addInvoiceNo As String
+        Dim resultPrefix As String
+        Dim invoiceId As String
+        Dim docNo As String
         Dim ret As String = ""
 
         Dim vatPercent As Double
@@ -455,10 +455,10 @@ Done:
         Dim RegData As String
         Dim mySafRegName As String
         Dim OppositeAccount As String
-        Dim paymentMode As String
-        Dim depCODE As String
+        Dim registerOption As String
+        Dim setClause As String
 
-        Dim FileDataA() As Byte
+        Dim fileData() As Byte
 
         Dim i As Integer
         Dim k As Integer
@@ -468,7 +468,7 @@ Done:
         Dim oRows As SAF.SAFTypeLibNET.ISAFObject
         Dim oParams As SAF.SAFParamsTypeLib.ISAFParams
 
-        CustomContent = ""
+        invoiceId = ""
 
         On Error GoTo ErrorHandler
 
@@ -479,7 +479,7 @@ Done:
         regNo = ""
         compAddress = ""
         bankAccNo = ""
-        AL_BIC = ""
+        bankName = ""
         partnerName = ""
         fileId = ""
 
@@ -487,23 +487,23 @@ Done:
             fileId = domOB.SelectSingleNode("E_Invoice/Header/FileId").InnerText
         End If
 
-        ' For sales invoices the partner is the buyer, for purchases the seller. "seller" holds
-        ' the partner party either way.
+        ' For sales invoices the partner is the buyer, for purchases the seller. partnerParty holds
+        ' that party either way.
         If mRefType = "SDInvoice" Then
-            seller = domInvoice.SelectSingleNode("InvoiceParties/BuyerParty")
+            partnerParty = domInvoice.SelectSingleNode("InvoiceParties/BuyerParty")
         Else
-            seller = domInvoice.SelectSingleNode("InvoiceParties/SellerParty")
+            partnerParty = domInvoice.SelectSingleNode("InvoiceParties/SellerParty")
         End If
 
         If domInvoice.Attributes.GetNamedItem("invoiceId") IsNot Nothing Then
-            CustomContent = domInvoice.Attributes.GetNamedItem("invoiceId").InnerText
+            invoiceId = domInvoice.Attributes.GetNamedItem("invoiceId").InnerText
         End If
 
-        ' A missing party element raises here, before ALError is built. The result line then holds
+        ' A missing party element raises here, before resultPrefix is built. The result line then holds
         ' only the error text.
-        If seller.SelectSingleNode("RegNumber") IsNot Nothing Then regNo = Trim(seller.SelectSingleNode("RegNumber").InnerText)
+        If partnerParty.SelectSingleNode("RegNumber") IsNot Nothing Then regNo = Trim(partnerParty.SelectSingleNode("RegNumber").InnerText)
 
-        arName = seller.SelectSingleNode("Name").InnerText
+        partyName = partnerParty.SelectSingleNode("Name").InnerText
 
         ' The department comes only on sales invoices, from our own SellerParty/DepId code.
         If mRefType = "SDInvoice" Then
@@ -520,24 +520,24 @@ Done:
         ' When City exists, PostalAddress1 must exist too, or the invoice fails. Example: "Street
         ' 1" and "Town" give "Street 1, Town". The legal address is tried only when the mail
         ' address gives nothing.
-        If seller.SelectSingleNode("ContactData/MailAddress/City") IsNot Nothing Then
-            compAddress = Trim(seller.SelectSingleNode("ContactData/MailAddress/City").InnerText)
-            compAddress = Trim(seller.SelectSingleNode("ContactData/MailAddress/PostalAddress1").InnerText) & If(compAddress = "", "", ", " & compAddress)
+        If partnerParty.SelectSingleNode("ContactData/MailAddress/City") IsNot Nothing Then
+            compAddress = Trim(partnerParty.SelectSingleNode("ContactData/MailAddress/City").InnerText)
+            compAddress = Trim(partnerParty.SelectSingleNode("ContactData/MailAddress/PostalAddress1").InnerText) & If(compAddress = "", "", ", " & compAddress)
         End If
 
-        If Trim(compAddress) = "" And Not seller.SelectSingleNode("ContactData/LegalAddress/City") Is Nothing Then
-            compAddress = Trim(seller.SelectSingleNode("ContactData/LegalAddress/City").InnerText)
-            compAddress = Trim(seller.SelectSingleNode("ContactData/LegalAddress/PostalAddress1").InnerText) & If(compAddress = "", "", ", " & compAddress)
+        If Trim(compAddress) = "" And Not partnerParty.SelectSingleNode("ContactData/LegalAddress/City") Is Nothing Then
+            compAddress = Trim(partnerParty.SelectSingleNode("ContactData/LegalAddress/City").InnerText)
+            compAddress = Trim(partnerParty.SelectSingleNode("ContactData/LegalAddress/PostalAddress1").InnerText) & If(compAddress = "", "", ", " & compAddress)
         End If
 
-        mInvoiceData = mInvoiceData & arName
+        mInvoiceData = mInvoiceData & partyName
 
         ' Partner matching tries, in order: Code equal to UniqueCode with exactly one hit, then
         ' RegNo, then exact Name, then the name stripped of legal-form words. A Code hit on our
         ' own company (mOwnerID) is discarded, so matching continues by registration number.
-        If seller.SelectSingleNode("UniqueCode") IsNot Nothing Then
-            If Trim(seller.SelectSingleNode("UniqueCode").InnerText) <> "" Then
-                oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Code=N'" & Replace(Trim(seller.SelectSingleNode("UniqueCode").InnerText), "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
+        If partnerParty.SelectSingleNode("UniqueCode") IsNot Nothing Then
+            If Trim(partnerParty.SelectSingleNode("UniqueCode").InnerText) <> "" Then
+                oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Code=N'" & Replace(Trim(partnerParty.SelectSingleNode("UniqueCode").InnerText), "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                 If oSql.Count = 1 Then
                     If oSql.Field("ID") = mOwnerID Then
                         companyID = 0
@@ -566,12 +566,12 @@ Done:
         End If
         If companyID = 0 Then
             If regNo = "" Then
-                oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(arName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
+                oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(partyName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
             Else
                 ' When the file gives a registration number, a name match may only hit companies
                 ' whose RegNo is empty. A company with another number is then never picked by
                 ' name.
-                oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(arName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
+                oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(partyName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
             End If
             If oSql.Count = 1 Then
                 companyID = oSql.Field("ID")
@@ -582,7 +582,7 @@ Done:
             If companyID = 0 Then
                 ' ClearName already doubles single quotes, so these queries embed clearedName
                 ' without Replace.
-                clearedName = ClearName(arName)
+                clearedName = ClearName(partyName)
                 If regNo = "" Then
                     oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & clearedName & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                 Else
@@ -623,7 +623,7 @@ Done:
             If mSAFConnect.GetUserOption(0, "E_Invoice", "AddNewCompany", 0, False) Then
                 oSql = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr" & vbNewLine &
                     "FROM GRCompany" & vbNewLine &
-                    "WHERE Code=N'" & Replace(arName, "'", "''") & "' OR DXCode=N'" & Replace(arName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
+                    "WHERE Code=N'" & Replace(partyName, "'", "''") & "' OR DXCode=N'" & Replace(partyName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                 If Not oSql.EOF Then
                     companyID = oSql.Field("ID")
                     If compAddress = "" Then compAddress = oSql.Field("LocationAddr")
@@ -633,9 +633,9 @@ Done:
                     oSql = mSAFConnect.Parent.InitObject("GRCompany", "", "1=0", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeAppend)
                     With oSql
                         .AddNew()
-                        .let_Field("Code", arName)
-                        .let_Field("Name", arName)
-                        .let_Field("DXCode", arName)
+                        .let_Field("Code", partyName)
+                        .let_Field("Name", partyName)
+                        .let_Field("DXCode", partyName)
                         .let_Field("LocationAddr", compAddress)
                         .let_Field("RegNo", regNo)
                         .let_Field("IDSAdvanceAccount", mSAFConnect.GetUserOption(mUserID, "GRCompany", "SAdvanceAccount", 0, False))
@@ -667,17 +667,17 @@ Done:
         ' bank matches, and each new account gets a fresh GUID as Code and DXCode.
         If CBool(mSAFConnect.GetUserOption(0, "E_Invoice", "ImportAccountInfo", 0, False)) And companyID <> 0 Then
 
-            numberList = seller.SelectNodes("AccountInfo")
+            numberList = partnerParty.SelectNodes("AccountInfo")
             For Each aParent In numberList
                 bankAccNo = ""
-                AL_BIC = ""
+                bankName = ""
                 iban = ""
 
                 If aParent.SelectSingleNode("AccountNumber") IsNot Nothing Then bankAccNo = Trim(aParent.SelectSingleNode("AccountNumber").InnerText)
 
                 If aParent.SelectSingleNode("IBAN") IsNot Nothing Then iban = Trim(aParent.SelectSingleNode("IBAN").InnerText)
 
-                If aParent.SelectSingleNode("BankName") IsNot Nothing Then AL_BIC = Trim(aParent.SelectSingleNode("BankName").InnerText)
+                If aParent.SelectSingleNode("BankName") IsNot Nothing Then bankName = Trim(aParent.SelectSingleNode("BankName").InnerText)
 
                 If iban <> "" Then
 
@@ -692,7 +692,7 @@ Done:
                     End If
                     oSql = Nothing
 
-                ElseIf bankAccNo <> "" AndAlso AL_BIC <> "" Then
+                ElseIf bankAccNo <> "" AndAlso bankName <> "" Then
 
                     oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM GRBankAccount WHERE BankAccNo=N'" & Replace(bankAccNo, "'", "''") & "' AND IDGRCompany=" & companyID, "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                     If oSql.EOF Then
@@ -700,7 +700,7 @@ Done:
                         ret = "insert into GRBankAccount (IDGRBank, IDGRCompany, BankAccNo, Name, Code, DXCode)" & vbNewLine &
                                 "select distinct B.ID, " & companyID & ", '" & Replace(bankAccNo, "'", "''") & "', '" & Replace(bankAccNo, "'", "''") & "', '" & guidCode & "', '" & guidCode & "'" & vbNewLine &
                                 "from GRBank B with (nolock)" & vbNewLine &
-                                "where B.Name=N'" & Replace(ServFunctions.SAFServFunctions.GetBankCode(AL_BIC), "'", "''") & "'"
+                                "where B.Name=N'" & Replace(ServFunctions.SAFServFunctions.GetBankCode(bankName), "'", "''") & "'"
                         mSAFConnect.ExecuteSQL(ret, SAFTypeLibNET.SQLExecuteEnum.safSQLExecute)
                     End If
                     oSql = Nothing
@@ -714,50 +714,50 @@ Done:
             guidCode = ""
         End If
 
-        ' Only the first AccountInfo feeds bankAccNo and AL_BIC. Those values pick IDPartnerBAcc
+        ' Only the first AccountInfo feeds bankAccNo and bankName. Those values pick IDPartnerBAcc
         ' later when there is no PayToAccount, or on sales invoices.
-        If seller.SelectSingleNode("AccountInfo") IsNot Nothing Then
-            bankaccount = seller.SelectSingleNode("AccountInfo")
+        If partnerParty.SelectSingleNode("AccountInfo") IsNot Nothing Then
+            bankaccount = partnerParty.SelectSingleNode("AccountInfo")
 
             If bankaccount.SelectSingleNode("AccountNumber") IsNot Nothing Then
                 bankAccNo = Trim(bankaccount.SelectSingleNode("AccountNumber").InnerText)
             End If
 
             If bankaccount.SelectSingleNode("BankName") IsNot Nothing Then
-                AL_BIC = Trim(bankaccount.SelectSingleNode("BankName").InnerText)
+                bankName = Trim(bankaccount.SelectSingleNode("BankName").InnerText)
             End If
 
             bankaccount = Nothing
 
         End If
 
-        seller = Nothing
+        partnerParty = Nothing
         invoiceKind = ""
 
         domInvoiceNode = domInvoice.SelectSingleNode("InvoiceInformation")
 
-        docKind = Trim(domInvoiceNode.SelectSingleNode("InvoiceNumber").InnerText)
+        invoiceNumber = Trim(domInvoiceNode.SelectSingleNode("InvoiceNumber").InnerText)
 
-        myDate = domInvoiceNode.SelectSingleNode("InvoiceDate").InnerText
+        invoiceDate = domInvoiceNode.SelectSingleNode("InvoiceDate").InnerText
 
         If domInvoiceNode.SelectSingleNode("DueDate") IsNot Nothing Then
             paymentDate = CDate(domInvoiceNode.SelectSingleNode("DueDate").InnerText)
         End If
 
-        mInvoiceData = mInvoiceData & ", " & docKind & ", " & CStr(myDate) & vbNewLine
+        mInvoiceData = mInvoiceData & ", " & invoiceNumber & ", " & CStr(invoiceDate) & vbNewLine
 
         If domInvoiceNode.SelectSingleNode("Type") IsNot Nothing Then
-            regsemsISO = domInvoiceNode.SelectSingleNode("Type")
-            invoiceKind = regsemsISO.Attributes.GetNamedItem("type").InnerText 'CRE
-            regsemsISO = Nothing
+            infoNode = domInvoiceNode.SelectSingleNode("Type")
+            invoiceKind = infoNode.Attributes.GetNamedItem("type").InnerText 'CRE
+            infoNode = Nothing
         End If
 
         If domInvoiceNode.SelectSingleNode("Extension[@extensionId=""eakTransactionDate""]") IsNot Nothing Then
-            regsemsISO = domInvoiceNode.SelectSingleNode("Extension[@extensionId=""eakTransactionDate""]")
-            If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
-                dealDate = regsemsISO.SelectSingleNode("InformationContent").InnerText
+            infoNode = domInvoiceNode.SelectSingleNode("Extension[@extensionId=""eakTransactionDate""]")
+            If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
+                dealDate = infoNode.SelectSingleNode("InformationContent").InnerText
             End If
-            regsemsISO = Nothing
+            infoNode = Nothing
         End If
 
         ' A Date never assigned is DateTime.MinValue, whose ToOADate is 0, so 0 means "not set".
@@ -768,22 +768,22 @@ Done:
                 If domInvoiceNode.SelectSingleNode("Period").SelectSingleNode("EndDate") IsNot Nothing Then
                     dealDate = domInvoiceNode.SelectSingleNode("Period").SelectSingleNode("EndDate").InnerText
                 Else
-                    dealDate = myDate
+                    dealDate = invoiceDate
                 End If
             Else
-                dealDate = myDate
+                dealDate = invoiceDate
             End If
         End If
 
-        companyName = arName
+        companyName = partyName
 
-        ' For purchases a non-empty PayToName replaces arName as the partner name. companyName
+        ' For purchases a non-empty PayToName replaces partyName as the partner name. companyName
         ' keeps the party's own name.
         If Not (domInvoice.SelectSingleNode("PaymentInfo") Is Nothing) And mRefType <> "SDInvoice" Then
             domInvoiceNode = domInvoice.SelectSingleNode("PaymentInfo")
             If domInvoiceNode.SelectSingleNode("PayToName") IsNot Nothing Then
                 If Trim(domInvoiceNode.SelectSingleNode("PayToName").InnerText) <> "" Then
-                    arName = Trim(domInvoiceNode.SelectSingleNode("PayToName").InnerText)
+                    partyName = Trim(domInvoiceNode.SelectSingleNode("PayToName").InnerText)
                 End If
             End If
         End If
@@ -791,14 +791,14 @@ Done:
 
         ' Partner name and document number are cut or padded to 20 characters so report lines
         ' align. Example: "Example" becomes "Example" plus 13 spaces.
-        ALError = Left(arName, 20) & New String(" "c, 20 - Len(Left(arName, 20))) & vbTab & " Doknr: " & Left(docKind, 20) & New String(" "c, 20 - Len(Left(docKind, 20))) & vbTab & myDate & vbTab & " - "
+        resultPrefix = Left(partyName, 20) & New String(" "c, 20 - Len(Left(partyName, 20))) & vbTab & " Doknr: " & Left(invoiceNumber, 20) & New String(" "c, 20 - Len(Left(invoiceNumber, 20))) & vbTab & invoiceDate & vbTab & " - "
 
         currCODE = ""
         If domInvoice.SelectSingleNode("PaymentInfo/Currency") IsNot Nothing Then currCODE = Trim(domInvoice.SelectSingleNode("PaymentInfo/Currency").InnerText)
         ' A missing or unknown currency code fails the invoice before anything is written.
         oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code=N'" & Replace(currCODE, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
         If oSql.EOF Then
-            ImportInvoice = ALError & UIStrings.SStr(UIStrings.safStrings.str_ErrCurrencyMissing)
+            ImportInvoice = resultPrefix & UIStrings.SStr(UIStrings.safStrings.str_ErrCurrencyMissing)
             oSql = Nothing
             ' Jumping with Err.Number 0 keeps the message already put in ImportInvoice.
             GoTo ErrorHandler
@@ -809,7 +809,7 @@ Done:
 
         'partnerID
         oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM " & mRefType & vbNewLine &
-                            "WHERE SourceDocNo=N'" & Replace(docKind, "'", "''") & "' AND DocDate=" & ServFunctions.SAFServFunctions.SQLDate(myDate, False, True) & " AND PartnerName=N'" & Replace(arName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
+                            "WHERE SourceDocNo=N'" & Replace(invoiceNumber, "'", "''") & "' AND DocDate=" & ServFunctions.SAFServFunctions.SQLDate(invoiceDate, False, True) & " AND PartnerName=N'" & Replace(partyName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
         If Not oSql.EOF Then
 
             ' On a duplicate marked KINNITATUD, only the existing document's U_Kinnitatud flag is
@@ -829,7 +829,7 @@ Done:
                     GoTo ErrorHandler
                 End If
             End If
-            ImportInvoice = ALError & UIStrings.SStr(UIStrings.safStrings.str_ErrSameDocNo)
+            ImportInvoice = resultPrefix & UIStrings.SStr(UIStrings.safStrings.str_ErrSameDocNo)
             oSql = Nothing
             GoTo ErrorHandler
         End If
@@ -838,7 +838,7 @@ Done:
         RegData = ""
         payToAccount = ""
         OppositeAccount = ""
-        FileDataA = Nothing
+        fileData = Nothing
 
         ' The "0=1" filter opens an empty recordset for appending. Logging stays off while the
         ' header is built and is turned on only after a valid save.
@@ -852,17 +852,17 @@ Done:
             .Field("IDGRDocSeries") = mDocSeriesID
             .Field("IDPartner") = companyID
             .Field("IDGRCompany") = companyID
-            .Field("PartnerName") = arName
+            .Field("PartnerName") = partyName
             .Field("PartnerAddr") = compAddress
             .Field("CompanyName") = companyName
             .Field("CompanyAddr") = compAddress
-            .Field("SourceDocNo") = docKind
+            .Field("SourceDocNo") = invoiceNumber
             ' The DocDate option "EndPeriod" dates the document by the deal date instead of the
             ' invoice date.
             If mSAFConnect.GetUserOption(0, "E_Invoice", "DocDate", "", False) = "EndPeriod" Then
                 .Field("DocDate") = dealDate
             Else
-                .Field("DocDate") = myDate
+                .Field("DocDate") = invoiceDate
             End If
             .Field("DealDate") = dealDate
             ' The account is the partner's debt account for sales and its purchase account
@@ -896,7 +896,7 @@ Done:
                             "group by P.ID", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                         If Not oSql.EOF Then
                             .Field("IDGRTermPayment") = CInt(oSql.Field("ID"))
-                            paymentDate = DateAdd(DateInterval.Day, CInt(oSql.Field("PromptTime")), myDate)
+                            paymentDate = DateAdd(DateInterval.Day, CInt(oSql.Field("PromptTime")), invoiceDate)
                         End If
                     End If
 
@@ -923,11 +923,11 @@ Done:
             End If
             '"invoiceURL"
             If domInvoice.SelectSingleNode("InvoiceInformation/Extension[@extensionId=""eakInvoiceURL""]") IsNot Nothing Then
-                regsemsISO = domInvoice.SelectSingleNode("InvoiceInformation/Extension[@extensionId=""eakInvoiceURL""]")
-                If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
-                    .Field("FileSource") = Trim(regsemsISO.SelectSingleNode("InformationContent").InnerText)
+                infoNode = domInvoice.SelectSingleNode("InvoiceInformation/Extension[@extensionId=""eakInvoiceURL""]")
+                If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
+                    .Field("FileSource") = Trim(infoNode.SelectSingleNode("InformationContent").InnerText)
                 End If
-                regsemsISO = Nothing
+                infoNode = Nothing
             End If
 
             ' Header dimensions match CostObjective child element names to configured names. For
@@ -938,10 +938,10 @@ Done:
                 For i = 0 To UBound(mEAKDimensionName)
                     mEAKDimensionRegID(i) = 0
                 Next i
-                regsemsISO = domInvoice.SelectSingleNode("InvoiceSumGroup/Accounting/JournalEntry/CostObjective")
-                If regsemsISO IsNot Nothing Then
-                    If regsemsISO.HasChildNodes Then
-                        numberList = regsemsISO.ChildNodes
+                infoNode = domInvoice.SelectSingleNode("InvoiceSumGroup/Accounting/JournalEntry/CostObjective")
+                If infoNode IsNot Nothing Then
+                    If infoNode.HasChildNodes Then
+                        numberList = infoNode.ChildNodes
                         For Each aNode In numberList
                             RegName = Trim(aNode.Name)
                             RegValue = Trim(aNode.InnerText)
@@ -963,17 +963,17 @@ Done:
                 End If
                 aNode = Nothing
                 numberList = Nothing
-                regsemsISO = Nothing
+                infoNode = Nothing
             End If
 
             ' Only the first ItemEntry's eakOppositeAccount is read, and it sets the header
             ' account.
             If domInvoice.SelectSingleNode("InvoiceItem/InvoiceItemGroup/ItemEntry/ItemReserve[@extensionId=""eakOppositeAccount""]") IsNot Nothing Then
-                regsemsISO = domInvoice.SelectSingleNode("InvoiceItem/InvoiceItemGroup/ItemEntry/ItemReserve[@extensionId=""eakOppositeAccount""]")
-                If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
-                    OppositeAccount = Trim(regsemsISO.SelectSingleNode("InformationContent").InnerText)
+                infoNode = domInvoice.SelectSingleNode("InvoiceItem/InvoiceItemGroup/ItemEntry/ItemReserve[@extensionId=""eakOppositeAccount""]")
+                If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
+                    OppositeAccount = Trim(infoNode.SelectSingleNode("InformationContent").InnerText)
                 End If
-                regsemsISO = Nothing
+                infoNode = Nothing
                 If OppositeAccount <> "" Then
                     oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM BRAccount WHERE Code=N'" & Replace(OppositeAccount, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                     If Not oSql.EOF Then
@@ -1102,9 +1102,9 @@ Done:
                 If bankAccNo <> "" Then
                     oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM GRBankAccount WHERE BankAccNo=N'" & Replace(bankAccNo, "'", "''") & "' AND IDGRCompany=" & companyID, "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                     If oSql.EOF Then
-                        If AL_BIC <> "" Then
+                        If bankName <> "" Then
                             oSql = Nothing
-                            oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM GRBank WHERE Name=N'" & Replace(AL_BIC, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
+                            oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM GRBank WHERE Name=N'" & Replace(bankName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                             If Not oSql.EOF Then
                                 guidCode = Guid.NewGuid.ToString
                                 mSAFConnect.ExecuteSQL("INSERT INTO GRBankAccount (IDGRBank, IDGRCompany, BankAccNo, Name, Code, DXCode)" & vbNewLine &
@@ -1162,27 +1162,27 @@ Done:
             ' SAF_Reg entries name a target by "type". GetSAFRegName decides whether it is written
             ' as text, as a date, or as "ID" & type looked up by Code in that register.
             numberList = domInvoice.SelectNodes("SAF_RegGroup/SAF_Reg")
-            For Each regsemsSafISO In numberList
+            For Each regNode In numberList
                 mySafRegName = ""
                 RegData = ""
-                If regsemsSafISO.SelectSingleNode("type") IsNot Nothing Then
-                    mySafRegName = GetSAFRegName(Trim(regsemsSafISO.SelectSingleNode("type").InnerText))
+                If regNode.SelectSingleNode("type") IsNot Nothing Then
+                    mySafRegName = GetSAFRegName(Trim(regNode.SelectSingleNode("type").InnerText))
                 End If
-                If regsemsSafISO.SelectSingleNode("data") IsNot Nothing Then
-                    RegData = Trim(regsemsSafISO.SelectSingleNode("data").InnerText)
+                If regNode.SelectSingleNode("data") IsNot Nothing Then
+                    RegData = Trim(regNode.SelectSingleNode("data").InnerText)
                 End If
                 If RegData <> "" Then
                     If mySafRegName = "DateField" And IsDate(RegData) Then
-                        .let_Field(Trim(regsemsSafISO.SelectSingleNode("type").InnerText), CDate(RegData))
+                        .let_Field(Trim(regNode.SelectSingleNode("type").InnerText), CDate(RegData))
                     ElseIf mySafRegName = "SAFDataField" Then
-                        .let_Field(Trim(regsemsSafISO.SelectSingleNode("type").InnerText), RegData)
+                        .let_Field(Trim(regNode.SelectSingleNode("type").InnerText), RegData)
                     ElseIf mySafRegName <> "" Then
                         oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM " & mySafRegName & " WHERE Code=N'" & Replace(RegData, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
-                        If Not oSql.EOF Then .let_Field("ID" & Trim(regsemsSafISO.SelectSingleNode("type").InnerText), oSql.Field("ID"))
+                        If Not oSql.EOF Then .let_Field("ID" & Trim(regNode.SelectSingleNode("type").InnerText), oSql.Field("ID"))
                         oSql = Nothing
                     End If
                 End If
-            Next regsemsSafISO
+            Next regNode
 
             .let_Field("ImportedTS", Now)
 
@@ -1193,13 +1193,13 @@ Done:
 
             'GARegister & GBRegister import
             For i = 1 To 5
-                paymentMode = mSAFConnect.GetUserOption(0, "E_Invoice", "GARegister" & CStr(i), "", False)
-                If IsNumeric(paymentMode) Then
-                    If CInt(.Field("IDGARegister" & CStr(i))) = 0 Then .let_Field("IDGARegister" & CStr(i), CInt(paymentMode))
+                registerOption = mSAFConnect.GetUserOption(0, "E_Invoice", "GARegister" & CStr(i), "", False)
+                If IsNumeric(registerOption) Then
+                    If CInt(.Field("IDGARegister" & CStr(i))) = 0 Then .let_Field("IDGARegister" & CStr(i), CInt(registerOption))
                 End If
-                paymentMode = mSAFConnect.GetUserOption(0, "E_Invoice", "GBRegister" & CStr(i), "", False)
-                If IsNumeric(paymentMode) Then
-                    If CInt(.Field("IDGBRegister" & CStr(i))) = 0 Then .let_Field("IDGBRegister" & CStr(i), CInt(paymentMode))
+                registerOption = mSAFConnect.GetUserOption(0, "E_Invoice", "GBRegister" & CStr(i), "", False)
+                If IsNumeric(registerOption) Then
+                    If CInt(.Field("IDGBRegister" & CStr(i))) = 0 Then .let_Field("IDGBRegister" & CStr(i), CInt(registerOption))
                 End If
             Next
 
@@ -1236,32 +1236,32 @@ Done:
 
                 If domInvoice.SelectSingleNode("AdditionalInformation[@extensionId=""invoicePDFFormat""]") IsNot Nothing Then
                     domInvoiceNode = domInvoice.SelectSingleNode("AdditionalInformation/CustomContent/any/Content")
-                    If domInvoiceNode IsNot Nothing Then FileDataA = Convert.FromBase64String(domInvoiceNode.InnerText)
+                    If domInvoiceNode IsNot Nothing Then fileData = Convert.FromBase64String(domInvoiceNode.InnerText)
                     domInvoiceNode = Nothing
                 ElseIf domInvoice.SelectSingleNode("AttachmentFile/FileBase64") IsNot Nothing Then
                     domInvoiceNode = domInvoice.SelectSingleNode("AttachmentFile/FileBase64")
                     If domInvoiceNode IsNot Nothing Then
                         On Error Resume Next
-                        FileDataA = Convert.FromBase64String(domInvoiceNode.InnerText)
+                        fileData = Convert.FromBase64String(domInvoiceNode.InnerText)
                         On Error GoTo ErrorHandler
                     End If
                     domInvoiceNode = Nothing
                 End If
-                If ByteArrLength(FileDataA) > 0 Then
+                If ByteArrLength(fileData) > 0 Then
                     oSql = mSAFConnect.Parent.InitObject("SAFFile", "", "1=0", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeAppend)
                     With oSql
                         .AddNew()
                         .Field("TS") = Now
-                        .Field("Name") = "EInvoice_" & docKind & ".pdf"
-                        .Field("FileName") = "EInvoice_" & docKind & ".pdf"
-                        .Field("Description") = "EInvoice XML invoicePDFFormat: " & docKind
-                        .Field("FileData") = FileDataA
+                        .Field("Name") = "EInvoice_" & invoiceNumber & ".pdf"
+                        .Field("FileName") = "EInvoice_" & invoiceNumber & ".pdf"
+                        .Field("Description") = "EInvoice XML invoicePDFFormat: " & invoiceNumber
+                        .Field("FileData") = fileData
                         .Update()
-                        ' myProjectID holds the new SAFFile ID here, and only a non-zero ID is
+                        ' safFileID holds the new SAFFile ID here, and only a non-zero ID is
                         ' linked to the document.
-                        myProjectID = .Field("ID")
+                        safFileID = .Field("ID")
                     End With
-                    If myProjectID <> 0 Then .Field("IDSAFFile") = myProjectID
+                    If safFileID <> 0 Then .Field("IDSAFFile") = safFileID
 
                 End If
 
@@ -1290,14 +1290,14 @@ Done:
 
             End If
 
-            ' If validation fails, no rows are written and the validation text follows the ALError
+            ' If validation fails, no rows are written and the validation text follows the resultPrefix
             ' prefix. myID is set only for a valid save.
             .Update()
 
             If .IsValid Then
                 myID = .Field("ID")
             Else
-                ImportInvoice = ALError & Convert.ToString(.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttribValidationError))
+                ImportInvoice = resultPrefix & Convert.ToString(.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttribValidationError))
                 GoTo ErrorHandler
             End If
 
@@ -1329,13 +1329,13 @@ Done:
                 Next i
                 'Dimensioonid
                 If aParent.SelectSingleNode("ItemReserve[@extensionId=""eakCostObjectives""]") IsNot Nothing Then
-                    regsemsISO = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakCostObjectives""]")
-                    regsemsSafISO = regsemsISO.SelectSingleNode("CustomContent/CostObjectives")
-                    If regsemsSafISO IsNot Nothing Then
-                        If regsemsSafISO.HasChildNodes Then
+                    infoNode = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakCostObjectives""]")
+                    regNode = infoNode.SelectSingleNode("CustomContent/CostObjectives")
+                    If regNode IsNot Nothing Then
+                        If regNode.HasChildNodes Then
                             ' The For Each above took its enumerator when the loop started, so
                             ' reassigning numberList here does not change which rows are iterated.
-                            numberList = regsemsSafISO.ChildNodes
+                            numberList = regNode.ChildNodes
                             For Each aNode In numberList
                                 If aNode.Attributes IsNot Nothing Then
                                     ' In eakCostObjectives the dimension name is the first
@@ -1370,10 +1370,10 @@ Done:
                         End If
                     End If
                 Else
-                    regsemsSafISO = aParent.SelectSingleNode("Accounting/JournalEntry/CostObjective")
-                    If regsemsSafISO IsNot Nothing Then
-                        If regsemsSafISO.HasChildNodes Then
-                            numberList = regsemsSafISO.ChildNodes
+                    regNode = aParent.SelectSingleNode("Accounting/JournalEntry/CostObjective")
+                    If regNode IsNot Nothing Then
+                        If regNode.HasChildNodes Then
+                            numberList = regNode.ChildNodes
                             For Each aNode In numberList
                                 RegName = Trim(aNode.Name)
                                 RegValue = Trim(aNode.InnerText)
@@ -1406,16 +1406,16 @@ Done:
                 End If
                 aNode = Nothing
                 numberList = Nothing
-                regsemsSafISO = Nothing
-                regsemsISO = Nothing
+                regNode = Nothing
+                infoNode = Nothing
             End If
 
             If aParent.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]") IsNot Nothing Then
-                regsemsISO = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]")
-                If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
-                    articleVatCode = Trim(regsemsISO.SelectSingleNode("InformationContent").InnerText)
+                infoNode = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]")
+                If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
+                    articleVatCode = Trim(infoNode.SelectSingleNode("InformationContent").InnerText)
                 End If
-                regsemsISO = Nothing
+                infoNode = Nothing
             End If
 
             ' Description is required on every ItemEntry; without it the invoice stops with the
@@ -1427,19 +1427,19 @@ Done:
             ' Product code priority is eakBuyerProductId, eakSellerProductId, BuyerProductId,
             ' SellerProductId, then Code.
             If aParent.SelectSingleNode("ItemReserve[@extensionId=""eakBuyerProductId""]") IsNot Nothing Then
-                regsemsISO = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakBuyerProductId""]")
-                If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
-                    articleCode = Trim(regsemsISO.SelectSingleNode("InformationContent").InnerText)
+                infoNode = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakBuyerProductId""]")
+                If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
+                    articleCode = Trim(infoNode.SelectSingleNode("InformationContent").InnerText)
                 End If
-                regsemsISO = Nothing
+                infoNode = Nothing
             End If
             If articleCode = "" Then
                 If aParent.SelectSingleNode("ItemReserve[@extensionId=""eakSellerProductId""]") IsNot Nothing Then
-                    regsemsISO = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakSellerProductId""]")
-                    If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
-                        articleCode = Trim(regsemsISO.SelectSingleNode("InformationContent").InnerText)
+                    infoNode = aParent.SelectSingleNode("ItemReserve[@extensionId=""eakSellerProductId""]")
+                    If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
+                        articleCode = Trim(infoNode.SelectSingleNode("InformationContent").InnerText)
                     End If
-                    regsemsISO = Nothing
+                    infoNode = Nothing
                 End If
             End If
             If articleCode = "" Then
@@ -1604,14 +1604,14 @@ Done:
 
                 ' Quantity and price come from ItemDetailInfo when it exists, otherwise directly
                 ' from ItemEntry. Price is formatted to two decimals.
-                regsemsISO = aParent.SelectSingleNode("ItemDetailInfo")
-                If regsemsISO IsNot Nothing Then
-                    If regsemsISO.SelectSingleNode("ItemAmount") IsNot Nothing Then
-                        .Field("Quantity") = Replace(Trim(regsemsISO.SelectSingleNode("ItemAmount").InnerText), ".", Vb6Format(0, "."), 1, -1, CompareMethod.Text)
+                infoNode = aParent.SelectSingleNode("ItemDetailInfo")
+                If infoNode IsNot Nothing Then
+                    If infoNode.SelectSingleNode("ItemAmount") IsNot Nothing Then
+                        .Field("Quantity") = Replace(Trim(infoNode.SelectSingleNode("ItemAmount").InnerText), ".", Vb6Format(0, "."), 1, -1, CompareMethod.Text)
                     End If
-                    If regsemsISO.SelectSingleNode("ItemPrice") IsNot Nothing Then
-                        If Trim(regsemsISO.SelectSingleNode("ItemPrice").InnerText) <> "" Then
-                            .Field("Price") = Vb6Format(CDbl(Replace(Trim(regsemsISO.SelectSingleNode("ItemPrice").InnerText), ".", Vb6Format(0, "."), 1, -1, CompareMethod.Text)), "0.00")
+                    If infoNode.SelectSingleNode("ItemPrice") IsNot Nothing Then
+                        If Trim(infoNode.SelectSingleNode("ItemPrice").InnerText) <> "" Then
+                            .Field("Price") = Vb6Format(CDbl(Replace(Trim(infoNode.SelectSingleNode("ItemPrice").InnerText), ".", Vb6Format(0, "."), 1, -1, CompareMethod.Text)), "0.00")
                         End If
                     End If
                 Else
@@ -1624,7 +1624,7 @@ Done:
                         End If
                     End If
                 End If
-                regsemsISO = Nothing
+                infoNode = Nothing
                 .Field("BaseQuantity") = .Field("Quantity")
 
                 ' The eakVatCode tax code wins over the VAT percent. Percent matching follows the
@@ -1661,21 +1661,21 @@ Done:
 
                 numberList = aParent.SelectNodes("SAF_RegGroup/SAF_Reg")
 
-                For Each regsemsSafISO In numberList
+                For Each regNode In numberList
 
-                    If regsemsSafISO.SelectSingleNode("type") IsNot Nothing Then
-                        mySafRegName = GetSAFRegName(Trim(regsemsSafISO.SelectSingleNode("type").InnerText))
+                    If regNode.SelectSingleNode("type") IsNot Nothing Then
+                        mySafRegName = GetSAFRegName(Trim(regNode.SelectSingleNode("type").InnerText))
                     End If
 
-                    If regsemsSafISO.SelectSingleNode("data") IsNot Nothing Then
-                        RegData = Trim(regsemsSafISO.SelectSingleNode("data").InnerText)
+                    If regNode.SelectSingleNode("data") IsNot Nothing Then
+                        RegData = Trim(regNode.SelectSingleNode("data").InnerText)
                     End If
 
                     If RegData <> "" Then
                         If mySafRegName = "DateField" AndAlso IsDate(RegData) Then
-                            .let_Field(Trim(regsemsSafISO.SelectSingleNode("type").InnerText), CDate(RegData))
+                            .let_Field(Trim(regNode.SelectSingleNode("type").InnerText), CDate(RegData))
                         ElseIf mySafRegName = "SAFDataField" Then
-                            .let_Field(Trim(regsemsSafISO.SelectSingleNode("type").InnerText), RegData)
+                            .let_Field(Trim(regNode.SelectSingleNode("type").InnerText), RegData)
                         ElseIf mySafRegName = "GRArticle" Then
                             ' A SAF_Reg of type GRArticle replaces the article, unit, name and
                             ' type found by the lookup above.
@@ -1689,11 +1689,11 @@ Done:
                             oSql = Nothing
                         ElseIf mySafRegName <> "" Then
                             oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM " & mySafRegName & " WHERE Code=N'" & Replace(RegData, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
-                            If Not oSql.EOF Then .let_Field("ID" & Trim(regsemsSafISO.SelectSingleNode("type").InnerText), oSql.Field("ID"))
+                            If Not oSql.EOF Then .let_Field("ID" & Trim(regNode.SelectSingleNode("type").InnerText), oSql.Field("ID"))
                             oSql = Nothing
                         End If
                     End If
-                Next regsemsSafISO
+                Next regNode
 
                 ' The whole CostObjective text, including all its child text, is matched as a Code
                 ' in the configured register.
@@ -1732,17 +1732,17 @@ Done:
 
                 'EAK GARegister & GBRegister import
                 For i = 1 To 5
-                    paymentMode = mSAFConnect.GetUserOption(0, "E_Invoice", "GARegister" & CStr(i), "", False)
-                    If IsNumeric(paymentMode) And CInt(.Field("IDGARegister" & CStr(i))) = 0 Then .let_Field("IDGARegister" & CStr(i), CInt(paymentMode))
-                    paymentMode = mSAFConnect.GetUserOption(0, "E_Invoice", "GBRegister" & CStr(i), "", False)
-                    If IsNumeric(paymentMode) And CInt(.Field("IDGBRegister" & CStr(i))) = 0 Then .let_Field("IDGBRegister" & CStr(i), CInt(paymentMode))
+                    registerOption = mSAFConnect.GetUserOption(0, "E_Invoice", "GARegister" & CStr(i), "", False)
+                    If IsNumeric(registerOption) And CInt(.Field("IDGARegister" & CStr(i))) = 0 Then .let_Field("IDGARegister" & CStr(i), CInt(registerOption))
+                    registerOption = mSAFConnect.GetUserOption(0, "E_Invoice", "GBRegister" & CStr(i), "", False)
+                    If IsNumeric(registerOption) And CInt(.Field("IDGBRegister" & CStr(i))) = 0 Then .let_Field("IDGBRegister" & CStr(i), CInt(registerOption))
                 Next
 
                 If aParent.SelectSingleNode("ItemReserve[@extensionId=""projekt""]") IsNot Nothing Then
-                    regsemsISO = aParent.SelectSingleNode("ItemReserve[@extensionId=""projekt""]")
-                    If regsemsISO.SelectSingleNode("InformationContent") IsNot Nothing Then
+                    infoNode = aParent.SelectSingleNode("ItemReserve[@extensionId=""projekt""]")
+                    If infoNode.SelectSingleNode("InformationContent") IsNot Nothing Then
                         RegData = ""
-                        RegData = regsemsISO.SelectSingleNode("InformationContent").InnerText
+                        RegData = infoNode.SelectSingleNode("InformationContent").InnerText
                         If RegData <> "" Then
                             oSql = mSAFConnect.Parent.InitObject("SELECT ID FROM GRProject with (nolock) WHERE Code=N'" & Replace(RegData, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSetTypeSQL)
                             If Not oSql.EOF Then .Field("IDGRProject") = oSql.Field("ID")
@@ -1759,7 +1759,7 @@ Done:
         aParent = Nothing
         numberList = Nothing
 
-        depCODE = ""
+        setClause = ""
 
         ' CopyFirstRowRegisters fills header dimension fields that are still NULL from the row
         ' with the highest ID in this document. isnull keeps values already on the header.
@@ -1769,13 +1769,13 @@ Done:
                     i = 0
                     For i = 0 To UBound(mEAKDimensionName)
                         If oInvoice.Fields.Exists("ID" & mEAKDimensionReg(i)) Then
-                            depCODE = depCODE & ", ID" & mEAKDimensionReg(i) & "=isnull(D.ID" & mEAKDimensionReg(i) & ",R.ID" & mEAKDimensionReg(i) & ")"
+                            setClause = setClause & ", ID" & mEAKDimensionReg(i) & "=isnull(D.ID" & mEAKDimensionReg(i) & ",R.ID" & mEAKDimensionReg(i) & ")"
                         End If
                     Next i
 
-                    If depCODE <> "" Then
+                    If setClause <> "" Then
                         mSAFConnect.ExecuteSQL("update D" & vbNewLine &
-                            "set " & Mid(depCODE, 3) & vbNewLine &
+                            "set " & Mid(setClause, 3) & vbNewLine &
                             "from GDocument D, " & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row R" & vbNewLine &
                             "where D.ID=" & myID & " and R.ID=(select max(ID) from " & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "Row where ID" & If(mRefType = "GDDPurchase", "GDDraft", mRefType) & "=" & myID & ")", SAFTypeLibNET.SQLExecuteEnum.safSQLExecute)
                     End If
@@ -1794,9 +1794,9 @@ Done:
             ' tells EAK runs from plain imports.
             If mSAFConnect.GetAudit(0, "Document", mRefType, 0, 8) = 8 Then
                 If SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "EAK") Then
-                    mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.safLogActionCreate, mRefType, myID, "Created from EAK Import", docKind, CInt(myDate.ToOADate()))
+                    mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.safLogActionCreate, mRefType, myID, "Created from EAK Import", invoiceNumber, CInt(invoiceDate.ToOADate()))
                 Else
-                    mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.safLogActionCreate, mRefType, myID, "Created from E-Invoice Import", docKind, CInt(myDate.ToOADate()))
+                    mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.safLogActionCreate, mRefType, myID, "Created from E-Invoice Import", invoiceNumber, CInt(invoiceDate.ToOADate()))
                 End If
             End If
 
@@ -1817,19 +1817,19 @@ Done:
         ' Maps the Invoice invoiceId attribute to the DocNo the system assigned. If the same
         ' invoiceId repeats within one run, Add throws. By then the invoice and its rows are
         ' already stored, so the result line carries only the error text.
-        If CustomContent <> "" Then
+        If invoiceId <> "" Then
 
-            addInvoiceNo = oInvoice.Field("DocNo")
+            docNo = oInvoice.Field("DocNo")
 
             If dEAKInvoices Is Nothing Then
                 dEAKInvoices = New Dictionary(Of String, String)
             End If
 
-            dEAKInvoices.Add(CustomContent, addInvoiceNo)
+            dEAKInvoices.Add(invoiceId, docNo)
 
         End If
 
-        ImportInvoice = ALError & "OK!"
+        ImportInvoice = resultPrefix & "OK!"
 
         Err.Clear()
 
@@ -1932,21 +1932,11 @@ ErrorHandler:
     ''' Returns 0 for Nothing, an empty array, or any exception.
     ''' </summary>
     Public Function ByteArrLength(ByVal abBytes() As Byte) As Long
-        Dim lError As Integer
-
-        lError = 1
-
         Try
-            lError = 2
             If abBytes IsNot Nothing Then
-                lError = 3
                 ByteArrLength = UBound(abBytes) - LBound(abBytes) + 1
-                lError = 4
             End If
-
-            lError = 5
         Catch ex As Exception
-            lError = 6
         End Try
     End Function
 End Class
