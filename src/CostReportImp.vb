@@ -115,35 +115,35 @@ Public Class CostReportImp
 
 
         'get document dimension registers from user options
-        Dim mSANextOBJPtr As Integer = -1
-        Dim mSAObj As SAFTypeLibNET.ISAFObject
-        mSAObj = mSAFConnect.Parent.InitObject("SELECT Name, OptValue FROM SAFUserOption WHERE Category='E_Invoice' AND LEFT(Name,13)='EAKDimension.'", _
+        Dim iLastDimension As Integer = -1
+        Dim rOptions As SAFTypeLibNET.ISAFObject
+        rOptions = mSAFConnect.Parent.InitObject("SELECT Name, OptValue FROM SAFUserOption WHERE Category='E_Invoice' AND LEFT(Name,13)='EAKDimension.'", _
                                       "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
-        Dim curs As String
-        Dim tmp2 As Integer
-        Do While mSAObj.EOF = False
-            curs = Trim(mSAObj.Field("OptValue"))
-            tmp2 = InStr(1, curs, ";")
-            Do While tmp2 > 0
-                ReDim Preserve mEAKDimensionName(mSANextOBJPtr + 1)
-                mEAKDimensionName(mSANextOBJPtr + 1) = Trim(Mid(curs, 1, tmp2 - 1))
-                ReDim Preserve mEAKDimensionReg(mSANextOBJPtr + 1)
-                mEAKDimensionReg(mSANextOBJPtr + 1) = Trim(Mid(mSAObj.Field("Name"), 14))
-                curs = Mid(curs, tmp2 + 1)
-                tmp2 = InStr(1, curs, ";")
-                mSANextOBJPtr = mSANextOBJPtr + 1
+        Dim sOptValue As String
+        Dim iSemicolon As Integer
+        Do While rOptions.EOF = False
+            sOptValue = Trim(rOptions.Field("OptValue"))
+            iSemicolon = InStr(1, sOptValue, ";")
+            Do While iSemicolon > 0
+                ReDim Preserve mEAKDimensionName(iLastDimension + 1)
+                mEAKDimensionName(iLastDimension + 1) = Trim(Mid(sOptValue, 1, iSemicolon - 1))
+                ReDim Preserve mEAKDimensionReg(iLastDimension + 1)
+                mEAKDimensionReg(iLastDimension + 1) = Trim(Mid(rOptions.Field("Name"), 14))
+                sOptValue = Mid(sOptValue, iSemicolon + 1)
+                iSemicolon = InStr(1, sOptValue, ";")
+                iLastDimension = iLastDimension + 1
             Loop
-            ReDim Preserve mEAKDimensionName(mSANextOBJPtr + 1)
-            mEAKDimensionName(mSANextOBJPtr + 1) = Trim(Mid(curs, tmp2 + 1))
-            ReDim Preserve mEAKDimensionReg(mSANextOBJPtr + 1)
-            mEAKDimensionReg(mSANextOBJPtr + 1) = Trim(Mid(mSAObj.Field("Name"), 14))
-            mSANextOBJPtr = mSANextOBJPtr + 1
-            mSAObj.NextRec()
+            ReDim Preserve mEAKDimensionName(iLastDimension + 1)
+            mEAKDimensionName(iLastDimension + 1) = Trim(Mid(sOptValue, iSemicolon + 1))
+            ReDim Preserve mEAKDimensionReg(iLastDimension + 1)
+            mEAKDimensionReg(iLastDimension + 1) = Trim(Mid(rOptions.Field("Name"), 14))
+            iLastDimension = iLastDimension + 1
+            rOptions.NextRec()
         Loop
-        mSAObj = Nothing
+        rOptions = Nothing
 
-        If mSANextOBJPtr >= 0 Then
-            ReDim Preserve mEAKDimensionRegID(mSANextOBJPtr)
+        If iLastDimension >= 0 Then
+            ReDim Preserve mEAKDimensionRegID(iLastDimension)
             mEAKDimensionImport = True
         End If
 
@@ -202,24 +202,24 @@ Public Class CostReportImp
 
         ErrMes = ""
 
-        Dim mInvoiceNodeList As XmlNodeList
+        Dim reportNodeList As XmlNodeList
 
-        Dim errM As String
-        Dim errMN As String = ""
-        Dim ErrInd As Boolean
+        Dim sResultLine As String
+        Dim sResultDetails As String = ""
+        Dim bErrorsFound As Boolean
 
         mInvoiceData = ""
 
-        mInvoiceNodeList = domOB.GetElementsByTagName("CostReport")
+        reportNodeList = domOB.GetElementsByTagName("CostReport")
 
-        For Each domReport In mInvoiceNodeList
+        For Each domReport In reportNodeList
 
-            errM = ImportInvoice()
-            If errM <> "" Then
-                If Right(errM, 3) <> "OK!" Then
-                    ErrInd = True
+            sResultLine = ImportInvoice()
+            If sResultLine <> "" Then
+                If Right(sResultLine, 3) <> "OK!" Then
+                    bErrorsFound = True
                 End If
-                errMN = errMN + errM + vbCrLf
+                sResultDetails = sResultDetails + sResultLine + vbCrLf
             End If
 
             If Not mCallback Is Nothing Then
@@ -232,15 +232,15 @@ Public Class CostReportImp
         On Error Resume Next
 
         domReport = Nothing
-        mInvoiceNodeList = Nothing
+        reportNodeList = Nothing
         domOB = Nothing
         xmlr.Close()
 
         If ServFunctions.SAFServFunctions.ParamsValue(mProperties, "KI") Then
             If ErrMes <> "" Then
                 ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = mInvoiceData + ": " + ErrMes
-            ElseIf ErrInd Then
-                ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = errMN
+            ElseIf bErrorsFound Then
+                ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = sResultDetails
             Else
                 ServFunctions.SAFServFunctions.ParamsValue(mProperties, "Messages") = mSAFConnect.Parent.Translate(mRefType, _
                     SAFLanguageEnum.eLangESL, SAFLanguageEnum.eLangEST) + " " + mSAFConnect.Parent.Translate("Imporditud", _
@@ -248,22 +248,22 @@ Public Class CostReportImp
             End If
         Else
             If ErrMes = "" Then
-                If ErrInd Then
+                If bErrorsFound Then
                     If ServFunctions.SAFServFunctions.ParamsValue(mProperties, "EAK") Then
                         ServFunctions.SAFServFunctions.ParamsValue(mProperties, "EAKError") = "Import invoice error!"
                     End If
-                    Dim mSW As New StreamWriter(Replace(FileName, ".xml", ".err", , , vbTextCompare), True)
-                    mSW.Write(vbCrLf & "****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbCrLf & errMN)
-                    mSW.Close()
+                    Dim errFile As New StreamWriter(Replace(FileName, ".xml", ".err", , , vbTextCompare), True)
+                    errFile.Write(vbCrLf & "****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbCrLf & sResultDetails)
+                    errFile.Close()
                     If Not mCallback Is Nothing Then
                         mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.eNotifyEnd, " ", Nothing)
                         mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.eNotifyLog, "", Nothing)
-                        Dim fMsg As New SAFCompNET.frmImpMessagesBase
-                        fMsg.Text = "E-Invoice import"
-                        fMsg.Messages = errMN
-                        fMsg.ShowDialog()
-                        fMsg.Close()
-                        fMsg = Nothing
+                        Dim frmMessages As New SAFCompNET.frmImpMessagesBase
+                        frmMessages.Text = "E-Invoice import"
+                        frmMessages.Messages = sResultDetails
+                        frmMessages.ShowDialog()
+                        frmMessages.Close()
+                        frmMessages = Nothing
                     End If
                 Else
                     If Not mCallback Is Nothing Then
@@ -296,13 +296,13 @@ Public Class CostReportImp
     Private Function ImportInvoice() As String
         Dim iCt As Integer
         Dim partyNode, invoiceItemNode As XmlNode
-        Dim domInvoiceNode, mInvoiceItemNode As XmlNode
+        Dim domInvoiceNode, itemEntryNode As XmlNode
         Dim invoiceNodeList, itemNodeList As XmlNodeList
 
         Dim sSQL As String = ""
 
-        Dim sCompCode, sCompName, sCompAddr As String
-        Dim sPartCode, sPartName, sPartAddr As String
+        Dim sCompRegNo, sCompName, sCompAddr As String
+        Dim sPartRegNo, sPartName, sPartAddr As String
         Dim sClearName As String
         Dim lCompID, lPartID, lPartBACC, lInBRAccID As Integer
         Dim sCurrencyCode As String
@@ -311,13 +311,13 @@ Public Class CostReportImp
 
         Dim lInvoiceID As Integer
 
-        Dim sDescription, sExternalID As String
+        Dim sDescription, sResultPrefix As String
         Dim beginDate, endDate As Date
 
-        Dim sArticleDimensionName, sItemRow, sArticleType As String
-        Dim lCompUnitID As Integer
+        Dim sArticleName, sItemDescription, sArticleType As String
+        Dim lUnitID As Integer
 
-        Dim sDocNo, sInvoiceType, sDimCode, sDimName, sTaxCode, sP As String
+        Dim sDocNo, sInvoiceType, sDimCode, sDimName, sTaxCode, sLedgerCode As String
         Dim sRowType As String = If(mRefType = "GDDPurchase", "GDDraft", mRefType)
         Dim dValue, dSAmount, dVATAmount, dTotalSum, dAllowance As Decimal, dVAT As Double
 
@@ -343,18 +343,18 @@ Public Class CostReportImp
 
         sCRType = ""
         sECReportID = ""
-        For Each mAttr As XmlAttribute In domReport.Attributes
-            If mAttr.Name = "id" Then
-                sECReportID = mAttr.Value
-            ElseIf mAttr.Name = "type" Then
-                sCRType = mAttr.Value
+        For Each attr As XmlAttribute In domReport.Attributes
+            If attr.Name = "id" Then
+                sECReportID = attr.Value
+            ElseIf attr.Name = "type" Then
+                sCRType = attr.Value
             End If
         Next
 
-        sPartCode = ""
+        sPartRegNo = ""
         sPartName = ""
         sPartAddr = ""
-        sCompCode = ""
+        sCompRegNo = ""
         sCompName = ""
         sCompAddr = ""
         sClearName = ""
@@ -362,7 +362,7 @@ Public Class CostReportImp
         '1.Seller party is our company.
         partyNode = domReport.SelectSingleNode("CostReportParties/SellerParty")
         If Not partyNode.SelectSingleNode("RegNumber") Is Nothing Then
-            sCompCode = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
+            sCompRegNo = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
         End If
         sCompName = partyNode.SelectSingleNode("Name").InnerText
         If Not partyNode.SelectSingleNode("ContactData/MailAddress/City") Is Nothing Then
@@ -374,8 +374,8 @@ Public Class CostReportImp
 
         mInvoiceData = mInvoiceData & sCompName
 
-        If sCompCode <> "" Then
-            rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sCompCode, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+        If sCompRegNo <> "" Then
+            rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sCompRegNo, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
             If rCompany.Count = 1 Then
                 lCompID = rCompany.Field("ID")
                 If sCompAddr = "" Then
@@ -383,7 +383,7 @@ Public Class CostReportImp
                 End If
             ElseIf rCompany.Count > 1 Then
                 rCompany = Nothing
-                rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sCompCode, "'", "''") & "' and IDSettlCompany is null", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+                rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sCompRegNo, "'", "''") & "' and IDSettlCompany is null", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                 If rCompany.Count = 1 Then
                     lCompID = rCompany.Field("ID")
                     If sCompAddr = "" Then
@@ -396,7 +396,7 @@ Public Class CostReportImp
         End If
 
         If lCompID = 0 Then
-            If sCompCode = "" Then
+            If sCompRegNo = "" Then
                 rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sCompName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
             Else
                 rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sCompName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
@@ -412,14 +412,14 @@ Public Class CostReportImp
 
             If lCompID = 0 Then
                 sClearName = ClearName(sCompName)
-                If sCompCode = "" Then
+                If sCompRegNo = "" Then
                     rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sClearName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                 Else
                     rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sClearName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                 End If
                 If rCompany.EOF Then
                     'if company is defined with different code in SAF then
-                    If sCompCode = "" Then
+                    If sCompRegNo = "" Then
                         rCompany = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr FROM GRCompany WHERE Name like'%" & Replace(sClearName, "'", "''") & "%'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     Else
                         rCompany = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr FROM GRCompany WHERE Name like'%" & Replace(sClearName, "'", "''") & "%' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
@@ -462,7 +462,7 @@ Public Class CostReportImp
                         .Field("Name") = sCompName
                         .Field("DXCode") = sCompName
                         .Field("LocationAddr") = sCompAddr
-                        .Field("RegNo") = sCompCode
+                        .Field("RegNo") = sCompRegNo
                         .Field("IDSAdvanceAccount") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "SAdvanceAccount", 0, False)
                         .Field("IDPAdvanceAccount") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "PAdvanceAccount", 0, False)
                         .Field("IDGRCompanyPriceCat") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "GRCompanyPriceCat", 0, False)
@@ -488,7 +488,7 @@ Public Class CostReportImp
             'read buyer
             partyNode = domReport.SelectSingleNode("CostReportParties/RecipientParty")
             If Not partyNode.SelectSingleNode("RegNumber") Is Nothing Then
-                sPartCode = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
+                sPartRegNo = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
             End If
             sPartName = partyNode.SelectSingleNode("Name").InnerText
             If Not partyNode.SelectSingleNode("ContactData/MailAddress/City") Is Nothing Then
@@ -497,8 +497,8 @@ Public Class CostReportImp
             If Trim(sPartAddr) = "" And Not partyNode.SelectSingleNode("ContactData/LegalAddress/City") Is Nothing Then
                 sPartAddr = partyNode.SelectSingleNode("ContactData/LegalAddress/City").InnerText & ", " & partyNode.SelectSingleNode("ContactData/LegalAddress/PostalAddress1").InnerText
             End If
-            If (sPartCode <> "") Then
-                rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartCode, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+            If (sPartRegNo <> "") Then
+                rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartRegNo, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                 If rCompany.Count = 1 Then
                     lPartID = rCompany.Field("ID")
                     If sPartAddr = "" Then
@@ -506,7 +506,7 @@ Public Class CostReportImp
                     End If
                 ElseIf rCompany.Count > 1 Then
                     rCompany = Nothing
-                    rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartCode, "'", "''") & "' and IDSettlCompany is null", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+                    rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartRegNo, "'", "''") & "' and IDSettlCompany is null", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     If rCompany.Count = 1 Then
                         lPartID = rCompany.Field("ID")
                         If sPartAddr = "" Then
@@ -518,7 +518,7 @@ Public Class CostReportImp
                 rCompany = Nothing
             End If
             If lPartID = 0 Then
-                If sPartCode = "" Then
+                If sPartRegNo = "" Then
                     rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sPartName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                 Else
                     rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sPartName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
@@ -534,14 +534,14 @@ Public Class CostReportImp
 
                 If lPartID = 0 Then
                     sClearName = ClearName(sPartName)
-                    If sPartCode = "" Then
+                    If sPartRegNo = "" Then
                         rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sClearName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     Else
                         rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sClearName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     End If
                     If rCompany.EOF Then
                         'if company is defined with different code in SAF then
-                        If sPartCode = "" Then
+                        If sPartRegNo = "" Then
                             rCompany = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr FROM GRCompany WHERE Name like'%" & Replace(sClearName, "'", "''") & "%'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                         Else
                             rCompany = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr FROM GRCompany WHERE Name like'%" & Replace(sClearName, "'", "''") & "%' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
@@ -583,7 +583,7 @@ Public Class CostReportImp
                             .Field("Name") = sPartName
                             .Field("DXCode") = sPartName
                             .Field("LocationAddr") = sPartAddr
-                            .Field("RegNo") = sPartCode
+                            .Field("RegNo") = sPartRegNo
                             .Field("IDSAdvanceAccount") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "SAdvanceAccount", 0, False)
                             .Field("IDPAdvanceAccount") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "PAdvanceAccount", 0, False)
                             .Field("IDGRCompanyPriceCat") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "GRCompanyPriceCat", 0, False)
@@ -618,7 +618,7 @@ Public Class CostReportImp
         If sPartName = "" Then sPartName = sCompName
         If sPartAddr = "" Then sPartAddr = sCompAddr
 
-        sExternalID = Left(sPartName, 20) & New String(" "c, 20 - Len(Left(sPartName, 20))) _
+        sResultPrefix = Left(sPartName, 20) & New String(" "c, 20 - Len(Left(sPartName, 20))) _
             & vbTab & " Doknr: " & Left(sECReportID, 20) _
             & New String(" "c, 20 - Len(Left(sECReportID, 20))) & vbTab & dtDocDate & vbTab & " - "
 
@@ -632,7 +632,7 @@ Public Class CostReportImp
 
         rSAObj = mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code=N'" & Replace(sCurrencyCode, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
         If rSAObj.EOF Then
-            ImportInvoice = sExternalID + UIStrings.SStr(UIStrings.safStrings.str_ErrCurrencyMissing)
+            ImportInvoice = sResultPrefix + UIStrings.SStr(UIStrings.safStrings.str_ErrCurrencyMissing)
             rSAObj = Nothing
             GoTo ExitStep
         Else
@@ -789,7 +789,7 @@ Public Class CostReportImp
         If rSAObj.IsValid Then
             lInvoiceID = rSAObj.Field("ID")
         Else
-            ImportInvoice = sExternalID & Convert.ToString(rSAObj.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttribValidationError))
+            ImportInvoice = sResultPrefix & Convert.ToString(rSAObj.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttribValidationError))
             GoTo ExitStep
         End If
 
@@ -800,7 +800,7 @@ Public Class CostReportImp
         sInvoiceType = ""
         sDocNo = ""
         sArticleType = ""
-        sP = ""
+        sLedgerCode = ""
         sTaxCode = ""
 
         invoiceNodeList = domReport.SelectNodes("Invoice")
@@ -810,19 +810,19 @@ Public Class CostReportImp
             partyNode = domInvoiceNode.SelectSingleNode("InvoiceParties/SellerParty")
             If Not partyNode Is Nothing Then
                 lPartID = 0
-                sPartCode = ""
+                sPartRegNo = ""
                 If Not partyNode.SelectSingleNode("RegNumber") Is Nothing Then
-                    sPartCode = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
+                    sPartRegNo = Trim(partyNode.SelectSingleNode("RegNumber").InnerText)
                 End If
 
                 sPartName = partyNode.SelectSingleNode("Name").InnerText
-                If sPartCode <> "" Then
-                    rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartCode, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+                If sPartRegNo <> "" Then
+                    rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartRegNo, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     If rCompany.Count = 1 Then
                         lPartID = rCompany.Field("ID")
                     ElseIf rCompany.Count > 1 Then
                         rCompany = Nothing
-                        rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartCode, "'", "''") & "' and IDSettlCompany is null", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+                        rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE RegNo=N'" & Replace(sPartRegNo, "'", "''") & "' and IDSettlCompany is null", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                         If rCompany.Count = 1 Then
                             lPartID = rCompany.Field("ID")
                         End If
@@ -830,7 +830,7 @@ Public Class CostReportImp
                     rCompany = Nothing
                 End If
                 If lPartID = 0 Then
-                    If sPartCode = "" Then
+                    If sPartRegNo = "" Then
                         rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sPartName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     Else
                         rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sPartName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
@@ -841,14 +841,14 @@ Public Class CostReportImp
                     rCompany = Nothing
                     If lPartID = 0 Then
                         sClearName = ClearName(sPartName)
-                        If sPartCode = "" Then
+                        If sPartRegNo = "" Then
                             rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sClearName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                         Else
                             rCompany = mSAFConnect.Parent.InitObject("SELECT ID, LocationAddr FROM GRCompany WHERE Name=N'" & Replace(sClearName, "'", "''") & "' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                         End If
                         If rCompany.EOF Then
                             'if company is defined with different code in SAF then
-                            If sPartCode = "" Then
+                            If sPartRegNo = "" Then
                                 rCompany = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr FROM GRCompany WHERE Name like'%" & Replace(sClearName, "'", "''") & "%'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                             Else
                                 rCompany = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr FROM GRCompany WHERE Name like'%" & Replace(sClearName, "'", "''") & "%' and RegNo=N''", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
@@ -886,7 +886,7 @@ Public Class CostReportImp
                                 .Field("Code") = sPartName
                                 .Field("Name") = sPartName
                                 .Field("DXCode") = sPartName
-                                .Field("RegNo") = sPartCode
+                                .Field("RegNo") = sPartRegNo
                                 .Field("IDSAdvanceAccount") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "SAdvanceAccount", 0, False)
                                 .Field("IDPAdvanceAccount") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "PAdvanceAccount", 0, False)
                                 .Field("IDGRCompanyPriceCat") = mSAFConnect.GetUserOption(mUserID, "GRCompany", "GRCompanyPriceCat", 0, False)
@@ -925,11 +925,11 @@ Public Class CostReportImp
             itemNodeList = domInvoiceNode.SelectNodes("InvoiceItem/InvoiceItemGroup/ItemEntry")
 
 
-            For Each mInvoiceItemNode In itemNodeList
+            For Each itemEntryNode In itemNodeList
 
 
                 lArticleID = 0
-                sArticleDimensionName = ""
+                sArticleName = ""
 
                 dValue = 0
                 dSAmount = 0
@@ -943,7 +943,7 @@ Public Class CostReportImp
                         mEAKDimensionRegID(iI) = 0
                     Next
 
-                    partyNode = mInvoiceItemNode.SelectSingleNode("Accounting/JournalEntry")
+                    partyNode = itemEntryNode.SelectSingleNode("Accounting/JournalEntry")
                     If Not partyNode Is Nothing Then
                         For iI = 0 To UBound(mEAKDimensionName)
                             sDimCode = mEAKDimensionName(iI)
@@ -956,8 +956,8 @@ Public Class CostReportImp
                                     rSAObj = mSAFConnect.Parent.InitObject("SELECT ID, IDGRUnit, Name, ArticleType FROM " & mEAKDimensionReg(iI) & " WHERE Code=N'" & Replace(sDimName, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                                     If Not rSAObj.EOF Then
                                         lArticleID = rSAObj.Field("ID")
-                                        lCompUnitID = rSAObj.Field("IDGRUnit")
-                                        sArticleDimensionName = rSAObj.Field("Name")
+                                        lUnitID = rSAObj.Field("IDGRUnit")
+                                        sArticleName = rSAObj.Field("Name")
                                         sArticleType = rSAObj.Field("ArticleType")
                                     End If
                                 Else
@@ -979,14 +979,14 @@ Public Class CostReportImp
                     partyNode = Nothing
                 End If
 
-                sItemRow = Trim(mInvoiceItemNode.SelectSingleNode("Description").InnerText)
+                sItemDescription = Trim(itemEntryNode.SelectSingleNode("Description").InnerText)
 
-                If lArticleID = 0 And Not sItemRow = "" Then
-                    rSAObj = mSAFConnect.Parent.InitObject("SELECT ID, IDGRUnit, Name, ArticleType FROM GRArticle WHERE Name=N'" & Replace(sItemRow, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+                If lArticleID = 0 And Not sItemDescription = "" Then
+                    rSAObj = mSAFConnect.Parent.InitObject("SELECT ID, IDGRUnit, Name, ArticleType FROM GRArticle WHERE Name=N'" & Replace(sItemDescription, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     If rSAObj.Count = 1 Then
                         lArticleID = rSAObj.Field("ID")
-                        lCompUnitID = rSAObj.Field("IDGRUnit")
-                        sArticleDimensionName = rSAObj.Field("Name")
+                        lUnitID = rSAObj.Field("IDGRUnit")
+                        sArticleName = rSAObj.Field("Name")
                         sArticleType = rSAObj.Field("ArticleType")
                     End If
                     rSAObj.Attributes(-1 - ISAFObjectAttributeEnum.eAllAttributes) = True
@@ -997,27 +997,27 @@ Public Class CostReportImp
                     lArticleID = mArticleID
                     rSAObj = mSAFConnect.Parent.InitObject("SELECT IDGRUnit, Name, ArticleType FROM GRArticle WHERE ID=" & lArticleID, "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                     If Not rSAObj.EOF Then
-                        lCompUnitID = rSAObj.Field("IDGRUnit")
-                        sArticleDimensionName = rSAObj.Field("Name")
+                        lUnitID = rSAObj.Field("IDGRUnit")
+                        sArticleName = rSAObj.Field("Name")
                         sArticleType = rSAObj.Field("ArticleType")
                     End If
                     rSAObj.Attributes(-1 - ISAFObjectAttributeEnum.eAllAttributes) = True
                     rSAObj = Nothing
                 End If
 
-                If Not mInvoiceItemNode.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]") Is Nothing Then
-                    invoiceItemNode = mInvoiceItemNode.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]")
+                If Not itemEntryNode.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]") Is Nothing Then
+                    invoiceItemNode = itemEntryNode.SelectSingleNode("ItemReserve[@extensionId=""eakVatCode""]")
                     If invoiceItemNode.SelectSingleNode("InformationContent") Is Nothing = False Then
                         sTaxCode = Trim(invoiceItemNode.SelectSingleNode("InformationContent").InnerText)
                     End If
                     invoiceItemNode = Nothing
                 End If
 
-                partyNode = mInvoiceItemNode.SelectSingleNode("VAT")
+                partyNode = itemEntryNode.SelectSingleNode("VAT")
                 If Not partyNode Is Nothing Then
                     If sCurrencyCode <> Trim(partyNode.SelectSingleNode("Currency").InnerText) Then
-                        If mInvoiceItemNode.SelectSingleNode("ItemTotal") Is Nothing = False Then
-                            dSAmount = VB6Helper.VB6Helper.Vb6Format(CDbl(Replace(Trim(mInvoiceItemNode.SelectSingleNode("ItemTotal").InnerText), ".", VB6Helper.VB6Helper.Vb6Format(0, "."))), "0.00")
+                        If itemEntryNode.SelectSingleNode("ItemTotal") Is Nothing = False Then
+                            dSAmount = VB6Helper.VB6Helper.Vb6Format(CDbl(Replace(Trim(itemEntryNode.SelectSingleNode("ItemTotal").InnerText), ".", VB6Helper.VB6Helper.Vb6Format(0, "."))), "0.00")
                             dVAT = 0
                             dVATAmount = 0
                         End If
@@ -1044,11 +1044,11 @@ Public Class CostReportImp
                 rSAObj.AddNew()
                 rSAObj.Field("ID" & sRowType) = lInvoiceID
                 rSAObj.Field("IDGRArticle") = lArticleID
-                rSAObj.Field("IDGRUnit") = lCompUnitID
-                rSAObj.Field("Name") = sArticleDimensionName
+                rSAObj.Field("IDGRUnit") = lUnitID
+                rSAObj.Field("Name") = sArticleName
                 rSAObj.Field("ArticleType") = sArticleType
                 rSAObj.Field("IDGRCompany") = lPartID
-                rSAObj.Field("Explanation") = sItemRow
+                rSAObj.Field("Explanation") = sItemDescription
                 rSAObj.Field("SourceDocNo") = sDocNo
                 rSAObj.Field("DocDate") = dtDocDate
 
@@ -1098,10 +1098,10 @@ Public Class CostReportImp
                     rSAObj.Field("IDBRAccount") = lBRAccountID
                 End If
 
-                If Not mInvoiceItemNode.SelectSingleNode("Accounting/JournalEntry/GeneralLedger") Is Nothing Then
-                    sP = mInvoiceItemNode.SelectSingleNode("Accounting/JournalEntry/GeneralLedger").InnerText
-                    If sP <> "" Then
-                        rSAObj0 = mSAFConnect.Parent.InitObject("SELECT ID FROM BRAccount WHERE Code=N'" & Replace(sP, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
+                If Not itemEntryNode.SelectSingleNode("Accounting/JournalEntry/GeneralLedger") Is Nothing Then
+                    sLedgerCode = itemEntryNode.SelectSingleNode("Accounting/JournalEntry/GeneralLedger").InnerText
+                    If sLedgerCode <> "" Then
+                        rSAObj0 = mSAFConnect.Parent.InitObject("SELECT ID FROM BRAccount WHERE Code=N'" & Replace(sLedgerCode, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.eRead)
                         If Not rSAObj0.EOF Then
                             rSAObj.Field("IDBRAccount") = rSAObj0.Field("ID")
                         End If
@@ -1136,7 +1136,7 @@ Public Class CostReportImp
 
                 iRow = Nothing
             Next
-            mInvoiceItemNode = Nothing
+            itemEntryNode = Nothing
             itemNodeList = Nothing
         Next
 
@@ -1161,17 +1161,17 @@ Public Class CostReportImp
         End If
 
         If Not (rHeader.EOF Or rHeader.BOF) Then
-            Dim mParams As SAFParamsTypeLib.ISAFParams
-            mParams = mSAFConnect.Parent.newISAFParams()
+            Dim oParams As SAFParamsTypeLib.ISAFParams
+            oParams = mSAFConnect.Parent.newISAFParams()
 
-            ServFunctions.SAFServFunctions.ParamsValue(mParams, "ID", "1") = lInvoiceID
-            rHeader.Execute("AfterUpdate", mParams, 0)
+            ServFunctions.SAFServFunctions.ParamsValue(oParams, "ID", "1") = lInvoiceID
+            rHeader.Execute("AfterUpdate", oParams, 0)
 
             If mSAFConnect.GetAudit(0, "Document", mRefType, 0, 8) = 8 Then
                 mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.eActionInsert, mRefType, lInvoiceID, "Created from E-Invoice Import", "", CInt(dtDocDate.ToOADate()))
             End If
 
-            mParams = Nothing
+            oParams = Nothing
         End If
 
         sSQL = "update R" & vbCrLf _
@@ -1181,7 +1181,7 @@ Public Class CostReportImp
             & "where D.ID=" & lInvoiceID & " and R.SourceDocNO=N''"
         mSAFConnect.ExecuteSQL(sSQL, SAFTypeLibNET.SQLExecuteEnum.eSQLExecuteDefault)
 
-        ImportInvoice = sExternalID + "OK!"
+        ImportInvoice = sResultPrefix + "OK!"
 
 ExitStep:
 
