@@ -60,9 +60,6 @@ Public Class POSReportImp
         mProperties = Nothing
     End Sub
 
-    Private Declare Function SHGetPathFromIDList Lib "shell32" Alias "SHGetPathFromIDListA" (ByVal pidl As Integer, ByVal pszPath As String) As Integer
-    Private Declare Function SHGetSpecialFolderLocation Lib "shell32" (ByVal hWndOwner As Integer, ByVal nFolder As Integer, ByRef pidl As Integer) As Integer
-    Private Declare Sub CoTaskMemFree Lib "ole32" (ByVal pv_Renamed As Integer)
 
     ''' <summary>
     ''' Always returns Nothing. The output is the log file, and failures are reported through the
@@ -199,7 +196,6 @@ finished:
     End Function
 
     Function GetPersonalFolder() As String
-        Dim sUserPath As String = ""
         On Error Resume Next
         Return System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal)
     End Function
@@ -241,58 +237,39 @@ err_CreateLogFile:
 
     Private Function AddLogEntry(ByRef LogEntry As String) As Boolean
         Dim fs As StreamWriter = Nothing
-        Dim mystep As Integer = 1
         Dim e As Exception
 
         ' m_LogText collects every entry, including those whose file write fails.
         m_LogText = m_LogText + LogEntry + vbCrLf
 
-        mystep = 2
         If m_LogName <> "" Then
-            mystep = 3
             Err.Clear()
-            mystep = 4
             Try
-                mystep = 5
                 ' Opened in append mode and closed after each line, so the file holds every line
                 ' written so far.
                 fs = New StreamWriter(m_LogName, True)
-                mystep = 6
             Catch e
-                mystep = 7
                 ' Only access-denied errors are retried, once, after a 100 ms wait. Any other error
                 ' is raised again.
                 If TypeOf e Is System.Security.SecurityException OrElse TypeOf e Is UnauthorizedAccessException Then
-                    mystep = 8
                     Thread.Sleep(100)
-                    mystep = 9
                     Try
-                        mystep = 10
                         fs = New StreamWriter(m_LogName, True)
-                        mystep = 11
                     Catch
-                        mystep = 12
                         ' A failed retry skips the line. The function returns False and m_LogCount
                         ' is unchanged.
-                        GoTo beginning
+                        GoTo EntryDone
                     End Try
-                    mystep = 14
                 Else
                     Throw
                 End If
-                mystep = 15
             End Try
-            mystep = 16
             fs.WriteLine(LogEntry)
-            mystep = 17
             fs.Close()
-            mystep = 18
             ' Counts only lines actually written to the file.
             m_LogCount = m_LogCount + 1
-            mystep = 19
             AddLogEntry = True
-beginning:
-            mystep = 20
+EntryDone:
         End If
     End Function
 
