@@ -19,15 +19,15 @@ Public Class RegisterExp
     Private mRegisterName As String
     Private mTabPosition As Integer
 
-    Private WriteOnly Property ISAFVB2_Callback() As ISAFCallback Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Callback
+    Private WriteOnly Property Callback() As ISAFCallback Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Callback
         Set(ByVal value As ISAFCallback)
             mCallback = value
         End Set
     End Property
 
-    Private Property ISAFVB2_Properties() As ISAFParams Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Properties
+    Private Property Properties() As ISAFParams Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Properties
         Get
-            ISAFVB2_Properties = mProperties
+            Properties = mProperties
         End Get
         Set(ByVal value As ISAFParams)
             mProperties = value
@@ -65,7 +65,7 @@ Public Class RegisterExp
         Dim sSelection As String = ""
         Dim filter As String
         Dim c As XmlNode
-        Dim strExportDetail As String = ""
+        Dim sOperator As String = ""
         ExportData = Nothing
         On Error GoTo errHandler
         mErrText = UIStrings.SStr(UIStrings.safStrings.str_ExpDataError)
@@ -107,11 +107,11 @@ Public Class RegisterExp
         domOB.AppendChild(c)
         c = Nothing
         If mProperties.Exists("Operator") = True Then
-            strExportDetail = Convert.ToString(SAFServFunctions.ParamsValue(mProperties, "Operator"))
+            sOperator = Convert.ToString(SAFServFunctions.ParamsValue(mProperties, "Operator"))
         End If
         ' Operator "Envoice" selects the e-invoicing layout. A missing or any other value gives
         ' the national exchange layout.
-        If strExportDetail = "Envoice" Then
+        If sOperator = "Envoice" Then
             If mSAFType = "BRAccount" Then
                 'Kontoplaan
                 mRegisterName = "Account"
@@ -186,7 +186,7 @@ Public Class RegisterExp
         End If
         ' One failing record aborts the whole export, and the file is never saved.
         Do While Not mSAFObj.EOF
-            If Not ExportRegister(mSAFObj, strExportDetail) Then
+            If Not ExportRegister(mSAFObj, sOperator) Then
                 GoTo errHandler
             End If
             If Not mCallback Is Nothing Then mCallback.Notify(123, enuSAFNotifies.SAFCallbackRecord, "", Nothing)
@@ -195,7 +195,7 @@ Public Class RegisterExp
         ' These types put their header at the document root, so the closing tag needs no indent.
         ' The other branch indents the header's closing tag one tab and closes the Dimensioonid
         ' wrapper when one was created.
-        If mSAFType = "BRAccount" OrElse mSAFType = "GRCompany" OrElse (strExportDetail = "Envoice" AndAlso (mSAFType = "GRArticle" OrElse mSAFType = "GRUnit")) Then
+        If mSAFType = "BRAccount" OrElse mSAFType = "GRCompany" OrElse (sOperator = "Envoice" AndAlso (mSAFType = "GRArticle" OrElse mSAFType = "GRUnit")) Then
             domHeader.AppendChild(domOB.CreateTextNode(vbCrLf))
         Else
             domHeader.AppendChild(domOB.CreateTextNode(vbCrLf & vbTab))
@@ -252,7 +252,7 @@ errHandler:
         Dim PurchaseDetailsNode As XmlElement = Nothing
         Dim SalesDetailsNode As XmlElement = Nothing
         Dim Account As XmlElement = Nothing
-        Dim AccountNode As ISAFObject
+        Dim rsDetail As ISAFObject
         Dim regNode As XmlElement
 
         On Error GoTo errHandler
@@ -297,24 +297,24 @@ errHandler:
                     AddDOMElement(AddressNode, "Address", Trim(.Field("LocationAddr")), mTabPosition + 2)
                     AddDOMElement(AddressNode, "City", Trim(.Field("LocationCity")), mTabPosition + 2)
                     EndDOMElement(AddressNode, mTabPosition + 1)
-                    AccountNode = mSAFConnect.Parent.InitObject("SELECT A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name" & vbCrLf &
+                    rsDetail = mSAFConnect.Parent.InitObject("SELECT A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name" & vbCrLf &
                                                                 "FROM GRBankAccount A INNER JOIN GRBank B ON B.ID=A.IDGRBank" & vbCrLf &
                                                                 "WHERE A.IDGRCompany=" & CStr(.Field("ID")) & " AND A.ShowInReport=1", "", "", "", SAFRecordSetType.SAFCursorKeyset)
                     ' Only bank accounts flagged ShowInReport are listed. The Accounts element is
                     ' omitted when there are none.
-                    If Not AccountNode.EOF Then
+                    If Not rsDetail.EOF Then
                         StartDOMElement(AccountsNode, regNode, "Accounts", mTabPosition + 1)
-                        Do While Not AccountNode.EOF
+                        Do While Not rsDetail.EOF
                             StartDOMElement(Account, AccountsNode, "Account", mTabPosition + 2)
-                            AddDOMElement(Account, "AccountNumber", Left(Trim(AccountNode.Field("BankAccNo")), 35), mTabPosition + 3)
-                            AddDOMElement(Account, "BIC", Left(Trim(AccountNode.Field("CorrespAccount")), 35), mTabPosition + 3)
-                            AddDOMElement(Account, "Name", Left(Trim(AccountNode.Field("Name")), 60), mTabPosition + 3)
+                            AddDOMElement(Account, "AccountNumber", Left(Trim(rsDetail.Field("BankAccNo")), 35), mTabPosition + 3)
+                            AddDOMElement(Account, "BIC", Left(Trim(rsDetail.Field("CorrespAccount")), 35), mTabPosition + 3)
+                            AddDOMElement(Account, "Name", Left(Trim(rsDetail.Field("Name")), 60), mTabPosition + 3)
                             EndDOMElement(Account, mTabPosition + 2)
-                            AccountNode.NextRec()
+                            rsDetail.NextRec()
                         Loop
                         EndDOMElement(AccountsNode, mTabPosition + 1)
                     End If
-                    AccountNode = Nothing
+                    rsDetail = Nothing
                 ElseIf mSAFType = "Eremployee" Then
                     AddDOMElement(regNode, "DimensionGroupCode", mRegisterName, mTabPosition + 1)
                     AddDOMElement(regNode, "Code", Trim(.Field("code")), mTabPosition + 1)
@@ -370,10 +370,10 @@ errHandler:
                             accountCode = Convert.ToString(.Field("ExpenseAccount.Code"))
                         Else
                             'get code from id
-                            AccountNode = mSAFConnect.Parent.
+                            rsDetail = mSAFConnect.Parent.
                                 InitObject("select code from braccount where id=" & accountCode, "", "", "", SAFRecordSetType.SAFCursorStatic)
-                            If Not AccountNode.EOF Then
-                                accountCode = Convert.ToString(AccountNode.Field("code"))
+                            If Not rsDetail.EOF Then
+                                accountCode = Convert.ToString(rsDetail.Field("code"))
                             End If
                         End If
                     End If
@@ -428,42 +428,42 @@ errHandler:
                     AddDOMElement(regNode, "AccountNum", CStr(.Field("code")), mTabPosition + 1)
                     AddDOMElement(regNode, "ClientCode", Trim(.Field("code")), mTabPosition + 1)
                     AddDOMElement(regNode, "Name", Left(Trim(.Field("Name")), 70), mTabPosition + 1)
-                    AccountNode = mSAFConnect.Parent.InitObject("SELECT A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name" & vbCrLf &
+                    rsDetail = mSAFConnect.Parent.InitObject("SELECT A.BankAccNo, A.IBAN, B.CorrespAccount, B.Name" & vbCrLf &
                                                                 "FROM GRBankAccount A INNER JOIN GRBank B ON B.ID=A.IDGRBank" & vbCrLf &
                                                                 "WHERE A.IDGRCompany=" & CStr(.Field("ID")) & " AND A.ShowInReport=1", "", "", "", SAFRecordSetType.SAFCursorKeyset)
-                    If Not AccountNode.EOF Then
+                    If Not rsDetail.EOF Then
                         StartDOMElement(AccountsNode, regNode, "Pangakontod", mTabPosition + 1)
-                        Do While Not AccountNode.EOF
+                        Do While Not rsDetail.EOF
                             StartDOMElement(Account, AccountsNode, "Pangakonto", mTabPosition + 2)
-                            AddDOMElement(Account, "Name", Left(Trim(AccountNode.Field("Name")), 60), mTabPosition + 3)
-                            AddDOMElement(Account, "AccountNum", Left(Trim(AccountNode.Field("BankAccNo")), 35), mTabPosition + 3)
+                            AddDOMElement(Account, "Name", Left(Trim(rsDetail.Field("Name")), 60), mTabPosition + 3)
+                            AddDOMElement(Account, "AccountNum", Left(Trim(rsDetail.Field("BankAccNo")), 35), mTabPosition + 3)
                             EndDOMElement(Account, mTabPosition + 2)
-                            AccountNode.NextRec()
+                            rsDetail.NextRec()
                         Loop
                         EndDOMElement(AccountsNode, mTabPosition + 1)
                     End If
-                    AccountNode = Nothing
+                    rsDetail = Nothing
                     ' Sorted so that the default contact, then contacts shown in reports, come
                     ' first. Only the first row is exported.
-                    AccountNode = mSAFConnect.Parent.InitObject("SELECT Phone, Fax, (FirstName+' '+SurName) AS ContactName, E_mail" & vbCrLf &
+                    rsDetail = mSAFConnect.Parent.InitObject("SELECT Phone, Fax, (FirstName+' '+SurName) AS ContactName, E_mail" & vbCrLf &
                                                                 "FROM GRCompContPerson" & vbCrLf &
                                                                 "WHERE IDGRCompany=" & CStr(.Field("ID")) & vbCrLf &
                                                                 "ORDER BY IsDefault DESC, ShowInReport DESC", "", "", "", SAFRecordSetType.SAFCursorKeyset)
-                    If Not AccountNode.EOF Then
+                    If Not rsDetail.EOF Then
                         StartDOMElement(Account, regNode, "Kontaktid", mTabPosition + 1)
-                        AddDOMElement(Account, "Kontaktisik", Trim(AccountNode.Field("ContactName")), mTabPosition + 2)
-                        If Trim(AccountNode.Field("Phone")) <> "" Then
-                            AddDOMElement(Account, "Telefon", Trim(AccountNode.Field("Phone")), mTabPosition + 2)
+                        AddDOMElement(Account, "Kontaktisik", Trim(rsDetail.Field("ContactName")), mTabPosition + 2)
+                        If Trim(rsDetail.Field("Phone")) <> "" Then
+                            AddDOMElement(Account, "Telefon", Trim(rsDetail.Field("Phone")), mTabPosition + 2)
                         End If
-                        If Trim(AccountNode.Field("Fax")) <> "" Then
-                            AddDOMElement(Account, "Faks", Trim(AccountNode.Field("Fax")), mTabPosition + 2)
+                        If Trim(rsDetail.Field("Fax")) <> "" Then
+                            AddDOMElement(Account, "Faks", Trim(rsDetail.Field("Fax")), mTabPosition + 2)
                         End If
-                        If Trim(AccountNode.Field("E_mail")) <> "" Then
-                            AddDOMElement(Account, "Email", Trim(AccountNode.Field("E_mail")), mTabPosition + 2)
+                        If Trim(rsDetail.Field("E_mail")) <> "" Then
+                            AddDOMElement(Account, "Email", Trim(rsDetail.Field("E_mail")), mTabPosition + 2)
                         End If
                         EndDOMElement(Account, mTabPosition + 1)
                     End If
-                    AccountNode = Nothing
+                    rsDetail = Nothing
                 Else
                     AddDOMElement(regNode, "Num", Trim(.Field("code")), mTabPosition + 1)
                     AddDOMElement(regNode, "Description", Left(Trim(.Field("Name")), 70), mTabPosition + 1)
