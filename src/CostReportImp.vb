@@ -47,17 +47,17 @@ Public Class CostReportImp
     Private mOptFillBRAccount As Boolean
     Private mGoodsInTransitAccountID As Integer
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams()
         ServFunctions.SAFServFunctions.ParamsValue(mProperties, "NeedLicense") = SAFServerAttributeEnum.ePropSystem + 7
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 

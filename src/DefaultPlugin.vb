@@ -13,7 +13,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Public Class DefaultPlugin
     Implements ISAFPluginNET
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         Call LoadSAFStrings()
     End Sub
 
@@ -22,7 +22,7 @@ Public Class DefaultPlugin
     ''' can run.
     ''' </summary>
     Public Sub New()
-        Call Class_Initialize_Renamed()
+        Call Class_Initialize()
     End Sub
 
     ''' <summary>

@@ -88,7 +88,7 @@ Partial Public Class EInvoiceExp
     Dim mCustomerRef_SELECT As String
 
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         ' The params object must exist before the ParamsValue writes below, which store into it.
         mProperties = VB6Helper.VB6Helper.CreateParams()
 
@@ -104,10 +104,10 @@ Partial Public Class EInvoiceExp
         ' Initialization runs here so that Properties already holds the licence, file mask and
         ' default report settings before the host first reads them. Without it the Get would
         ' return Nothing.
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 

@@ -63,11 +63,11 @@ Public Class EInvoiceImp
     Private mOperator As String
 
     Public Sub New()
-        Call Class_Initialize_Renamed()
+        Call Class_Initialize()
     End Sub
 
     Protected Overrides Sub Finalize()
-        Call Class_Terminate_Renamed()
+        Call Class_Terminate()
         MyBase.Finalize()
     End Sub
 
@@ -94,12 +94,12 @@ Public Class EInvoiceImp
     ''' <summary>
     ''' Marks the plug-in as needing no licence.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = SAF.VB6Helper.VB6Helper.CreateParams
         SAF.ServFunctions.SAFServFunctions.ParamsValue(mProperties, "NeedLicense") = SAF.SAFTypeLibNET.SAFServerAttributeEnum.safSrvNeedsNoLicense
 
     End Sub
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
     ''' <summary>

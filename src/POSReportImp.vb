@@ -45,18 +45,18 @@ Public Class POSReportImp
     ''' <summary>
     ''' Runs from the constructor, so Properties is set before the host assigns anything.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = CreateParams()
         ParamsValue(mProperties, "NeedLicense") = SAFServerAttributeEnum.SAFAttrEInvoice
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 
