@@ -67,7 +67,7 @@ Partial Public Class EInvoiceExp
         If ElementName = "E-mailAddress" And CStr(ElementValue) = "" Then Exit Sub
 
         ' Whitespace text node that puts the element on a new line, indented by TabNum tabs.
-        ParentNode.AppendChild(domOB.CreateTextNode(vbCrLf & New String(Chr(9), TabNum)))
+        ParentNode.AppendChild(domOB.CreateTextNode(vbCrLf & New String(vbTab, TabNum)))
         DOMElement = domOB.CreateElement(ElementName)
         If Len(ElementValue) > 0 Then
             DOMElement.InnerText = CStr(ElementValue)
@@ -80,7 +80,7 @@ Partial Public Class EInvoiceExp
     ''' ChildNode is ByRef so the caller receives the new element and can add children to it.
     ''' </summary>
     Private Sub StartDOMElement(ByRef ChildNode As XmlElement, ByRef ParentNode As XmlElement, ByVal ElementName As String, Optional ByVal TabNum As Integer = 0)
-        ParentNode.AppendChild(domOB.CreateTextNode(vbCrLf & New String(Chr(9), TabNum)))
+        ParentNode.AppendChild(domOB.CreateTextNode(vbCrLf & New String(vbTab, TabNum)))
         ChildNode = domOB.CreateElement(ElementName)
         ParentNode.AppendChild(ChildNode)
     End Sub
